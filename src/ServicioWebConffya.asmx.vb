@@ -481,7 +481,7 @@ Public Function DescargarArchivo(ByVal NombreArchivo As String, ByVal CarpetaDes
 
     End Sub
 
-    Private Sub CopiarRecordsetArching(ByRef rcOrigen As Recordset, ByRef rcDestino As Recordset)
+    Friend Sub CopiarRecordsetArching(ByRef rcOrigen As Recordset, ByRef rcDestino As Recordset)
 
         rcDestino.Fields("FECHA").Value = rcOrigen.Fields("FECHA").Value
         rcDestino.Fields("sucId").Value = sucId

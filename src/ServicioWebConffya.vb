@@ -6,7 +6,7 @@ Imports System.Linq
 Partial Public Class ServicioWebConffya
     Inherits System.Web.Services.WebService
     Public sucursal As Informacion_Sucursal
-    Dim sucId As String
+    Friend sucId As String
 #Region "Funciones Privadas"
 
     Private Shared Function RutaDentroDe(ByVal ruta As String, ByVal carpetaBase As String) As Boolean
@@ -15,7 +15,7 @@ Partial Public Class ServicioWebConffya
         Return String.Equals(completa, raiz, StringComparison.OrdinalIgnoreCase) OrElse completa.StartsWith(raiz & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)
     End Function
 
-    Private Sub CopiarRecordset(ByRef rcOrigen As ADODB.Recordset, ByRef rcDestino As ADODB.Recordset)
+    Friend Sub CopiarRecordset(ByRef rcOrigen As ADODB.Recordset, ByRef rcDestino As ADODB.Recordset)
         For i As Integer = 0 To rcOrigen.Fields.Count - 1
             If IsDBNull(rcOrigen.Fields(i).Value) Then Continue For
             Select Case UCase(rcOrigen.Fields(i).Name)
@@ -128,7 +128,7 @@ Partial Public Class ServicioWebConffya
             Throw ex
         End Try
     End Function
-    Private Sub Validar_Entrada_Sucursal()
+    Friend Sub Validar_Entrada_Sucursal()
         If sucursal Is Nothing Then
             Dim exSoap = New SoapException("No existe información de la sucursal", SoapException.ClientFaultCode)
             Throw exSoap
@@ -183,7 +183,7 @@ Partial Public Class ServicioWebConffya
 
     End Function
 
-    Private Function Abrir_Conexion_Empresa() As Connection
+    Friend Function Abrir_Conexion_Empresa() As Connection
         'Esta funcion determina la base de datos a la que se va acoplar
 
         'Al tener definida la bd a la que se va acoplar abre una conexión con ella

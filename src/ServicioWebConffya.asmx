@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ServicioWebConffya.asmx.vb" Class="FenleNia.ServicioWebConffya" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ServicioWebEllevex.asmx.vb" Class="FenleNia.ServicioWebEllevex" %>
