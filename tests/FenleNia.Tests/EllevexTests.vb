@@ -1,0 +1,131 @@
+Public Class EllevexTests
+    Inherits Prueba
+
+    Private Shared ReadOnly Dia5 As New Date(2026, 3, 5)
+    Private Shared ReadOnly Dia6 As New Date(2026, 3, 6)
+    Private Const Ingreso As String = "SucId,NoDet,FECHA,DIA,MES,ANIO,ACT,SERIE,FOLIOI,FOLIOF,DOCCOBRANZA,Importe"
+    Private Const Detalle As String = "SucId,NoDet,FECHA,DIA,MES,ANIO,Importe"
+
+    <Fact>
+    Public Sub Enviar_Ingresos_Entradas_GrabaCadaDiaConSuDetalleYFolios()
+        Sql("INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, ACT, DAplicContab) VALUES ('" & Suc & "', '2026-03-05 00:00:00', 9, '1', 0), ('" & Suc & "', '2026-03-05 00:00:00', 8, '1', 1);" &
+            "INSERT INTO tbl_IngOrigen VALUES ('" & Suc & "', '2026-03-05 00:00:00', 9, 1), ('" & Suc & "', '2026-03-05 00:00:00', 8, 2)")
+        Ellevex().Enviar_Ingresos_Entradas(Datos(Ingreso, {Suc, 1L, Dia5, 5, 3, 2026, "0", "A", "10", "12", 0, 100.0}, {Suc, 1L, Dia6, 6, 3, 2026, "0", "A", "13", "", 0, 50.0}),
+                                           Datos(Detalle, {Suc, 1L, Dia5, 5, 3, 2026, 60.0}, {Suc, 1L, Dia5, 5, 3, 2026, 40.0}, {Suc, 1L, Dia6, 6, 3, 2026, 50.0}),
+                                           Datos(Detalle, {Suc, 1L, Dia5, 5, 3, 2026, 100.0}, {Suc, 1L, Dia6, 6, 3, 2026, 50.0}))
+        Assert.Equal("1 2026-03-05 00:00:00 1 100.0,1 2026-03-06 00:00:00 1 50.0,8 2026-03-05 00:00:00 1 ", Valores("NoDet || ' ' || Fecha || ' ' || ACT || ' ' || IFNULL(Importe, '')", "tbl_IngresoVntDet"))
+        Assert.Equal("1 2026-03-05 00:00:00 40.0,1 2026-03-05 00:00:00 60.0,1 2026-03-06 00:00:00 50.0,8 2026-03-05 00:00:00 2.0", Valores("NoDet || ' ' || Fecha || ' ' || Importe", "tbl_IngOrigen"))
+        Assert.Equal("1 2026-03-05 00:00:00 100.0,1 2026-03-06 00:00:00 50.0", Valores("NoDet || ' ' || Fecha || ' ' || Importe", "tbl_IngFormaPago"))
+        Assert.Equal("A 10 2026-03-05 00:00:00,A 11 2026-03-05 00:00:00,A 12 2026-03-05 00:00:00,A 13 2026-03-06 00:00:00", Valores("SERIE || ' ' || FOLIO || ' ' || FECHA", "TBL_INGRESOSERIE"))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_Cobranza_GrabaElCobroConSuDetalle()
+        Sql("INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, ACT, DOCCOBRANZA) VALUES ('" & Suc & "', '2026-03-05 00:00:00', 9, '1', 1);" &
+            "INSERT INTO tbl_CobranzaDet VALUES ('" & Suc & "', '2026-03-05 00:00:00', 9, 1)")
+        Ellevex().Enviar_Cobranza(Datos(Ingreso, {Suc, 1L, Dia5, 5, 3, 2026, "0", "A", "", "", 1, 70.0}),
+                                  Datos("SucId,NoDoc,FECHA,DIA,MES,ANIO,Importe", {Suc, 1L, Dia5, 5, 3, 2026, 30.0}, {Suc, 1L, Dia5, 5, 3, 2026, 40.0}),
+                                  Datos(Detalle, {Suc, 1L, Dia5, 5, 3, 2026, 70.0}))
+        Assert.Equal("1 1 70.0", Valores("NoDet || ' ' || DOCCOBRANZA || ' ' || Importe", "tbl_IngresoVntDet"))
+        Assert.Equal("1 30.0,1 40.0", Valores("NoDoc || ' ' || Importe", "tbl_CobranzaDet"))
+        Assert.Equal("1 70.0", Valores("NoDet || ' ' || Importe", "tbl_IngFormaPago"))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_Terceros_InsertaOActualizaPorSucursalYClave()
+        Ellevex().Enviar_Terceros(Datos("SucId,Ad_Id,Nombre,CueNumero", {"otra", "P1", "Uno", "999"}))
+        Ellevex().Enviar_Terceros(Datos("SucId,Ad_Id,Nombre", {Suc, "P1", "Uno bis"}, {Suc, "P2", "Dos"}))
+        Assert.Equal(Suc & " P1 Uno bis -," & Suc & " P2 Dos -", Valores("SucId || ' ' || Ad_Id || ' ' || Nombre || ' ' || IFNULL(CueNumero, '-')", "tbl_CatAcreDeu"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_Terceros_DevuelveLasCuentasDeLaSucursal()
+        Sql("INSERT INTO tbl_CatAcreDeu VALUES ('" & Suc & "', 'P1', '2101', '1201', 'Uno'), ('001.002.000.000', 'P2', '2102', '1202', 'Dos')")
+        Dim fila = Tabla(Ellevex().Recibir_Terceros()).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("P1 2101 1201", fila("Ad_Id") & " " & fila("CueNumero") & " " & fila("CueNumeroAnticipo"))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_DocumentosXMLCFDI_InsertaOActualizaPorReferenciaYDetalle()
+        Const Columnas As String = "FECHA,NODET,REFERENCIA,NOMBRE,DESCRIPCION"
+        Ellevex().Enviar_DocumentosXMLCFDI(Datos(Columnas, {Dia5, 5L, "R1", "a.xml", DBNull.Value}))
+        Ellevex().Enviar_DocumentosXMLCFDI(Datos(Columnas, {Dia5, 5L, "R1", "b.xml", "uno"}, {Dia6, 6L, "R1", "c.xml", DBNull.Value}))
+        Assert.Equal("1 2026-03-05 00:00:00 5 b.xml uno,2 2026-03-06 00:00:00 6 c.xml ", Valores("IDARCHING || ' ' || FECHA || ' ' || NODET || ' ' || NOMBRE || ' ' || DESCRIPCION", "TBL_ARCHING WHERE ENVIADOWEB = 1 AND SUCID = '" & Suc & "'"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_DocumentosXMLCFDI_DevuelveLosDeLaSucursal()
+        Sql("INSERT INTO TBL_ARCHING (FECHA, SUCID, NODET, REFERENCIA, NOMBRE, DESCRIPCION, ENVIADOWEB) VALUES ('2026-03-05 00:00:00', '" & Suc & "', 5, 'R1', 'a.xml', '', 1), ('2026-03-05 00:00:00', '001.002.000.000', 5, 'R1', 'b.xml', '', 1)")
+        Assert.Equal("a.xml", Columna(Ellevex().Recibir_DocumentosXMLCFDI(), "NOMBRE"))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_Nomina_GrabaLaNominaConSuDetalle_YDejaLaAplicada()
+        Sql("INSERT INTO tbl_Nomina (SucId, NoNomina, DAplicContab, Concepto) VALUES ('" & Suc & "', 2, 1, 'contab'), ('" & Suc & "', 1, 0, 'antes'); INSERT INTO tbl_Nomina_Det VALUES ('" & Suc & "', 2, 1), ('" & Suc & "', 1, 5)")
+        Ellevex().Enviar_Nomina(Datos("SucId,NoNomina,Concepto", {Suc, 1L, "enero"}, {Suc, 2L, "febrero"}), Datos("SucId,NoNomina,Importe", {Suc, 1L, 10.0}, {Suc, 1L, 20.0}, {Suc, 2L, 99.0}))
+        Assert.Equal("1 enero,2 contab", Valores("NoNomina || ' ' || Concepto", "tbl_Nomina"))
+        Assert.Equal("1 10.0,1 20.0,2 1.0", Valores("NoNomina || ' ' || Importe", "tbl_Nomina_Det"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_Nomina_DevuelveLasAplicadas()
+        Sql("INSERT INTO tbl_Nomina (SucId, NoNomina, PolFecha, PolNum, DAplicContab) VALUES ('" & Suc & "', 1, '2026-03-05 00:00:00', 40, 1), ('" & Suc & "', 2, NULL, NULL, 0)")
+        Dim fila = Tabla(Ellevex().Recibir_Nomina()).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("1 40 5 3 2026", fila("NoNomina") & " " & fila("PolNum") & " " & fila("DIAPOL") & " " & fila("MESPOL") & " " & fila("ANIOPOL"))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_EdoCuenta_Bancarios_GrabaElMes_YBorraLoQueYaNoVieneSinConciliar()
+        Sql("INSERT INTO TblCuentaBanD (IDBANCO, CHQBANNOCUE, FECHAMOV, Consecutivo, CONCILIA, Importe) VALUES ('B1', 'C1', '2026-03-31 00:00:00', '1', NULL, 1), ('B1', 'C1', '2026-03-31 00:00:00', 'X', '', 2), ('B1', 'C1', '2026-03-31 00:00:00', 'Y', 'C', 3), ('B1', 'C1', '2026-02-28 00:00:00', 'Z', NULL, 4)")
+        Dim corte As New Date(2026, 3, 31)
+        Ellevex().Enviar_EdoCuenta_Bancarios(Datos("IDBANCO,CHQBANNOCUE,MES,ANIO,FECHAMOV,Completo", {"B1", "C1", 3, 2026, corte, 1}),
+                                             Datos("IDBANCO,CHQBANNOCUE,DIA,MES,ANIO,Consecutivo,FECHAMOV,FECHA,Importe,CONCILIA", {"B1", "C1", 5, 3, 2026, "1", corte, corte, 100.0, "Z"}, {"B1", "C1", 6, 3, 2026, "2", corte, corte, 200.0, "Z"}))
+        Assert.Equal("B1 C1 2026-03-31 00:00:00 1", Valores("IDBANCO || ' ' || CHQBANNOCUE || ' ' || FECHAMOV || ' ' || Completo", "TblCuentaBanG"))
+        Assert.Equal("1 2026-03-05 00:00:00 100.0 1 -,2 2026-03-06 00:00:00 200.0 1 -,Y - 3.0 - C,Z - 4.0 - -", Valores("Consecutivo || ' ' || IFNULL(FECHA, '-') || ' ' || Importe || ' ' || IFNULL(ACT, '-') || ' ' || IFNULL(CONCILIA, '-')", "TblCuentaBanD"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_EdoCuenta_Bancarios_DevuelveLasLineasConciliadasDeMesesCompletos()
+        Sql("INSERT INTO TblCuentaBanG (IDBANCO, CHQBANNOCUE, FECHAMOV, Completo) VALUES ('B1', 'C1', '2026-03-31 00:00:00', 1), ('B1', 'C1', '2026-02-28 00:00:00', 0);" &
+            "INSERT INTO TblCuentaBanD (IDBANCO, CHQBANNOCUE, FECHA, Consecutivo, CONCILIA) VALUES ('B1', 'C1', '2026-03-05 00:00:00', '1', 'C'), ('B1', 'C1', '2026-03-06 00:00:00', '2', NULL), ('B1', 'C1', '2026-02-05 00:00:00', '3', 'C')")
+        Dim fila = Tabla(Ellevex().Recibir_EdoCuenta_Bancarios()).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("1 C 5 3 2026", fila("Consecutivo") & " " & fila("CONCILIA") & " " & fila("DIAPOL") & " " & fila("MESPOL") & " " & fila("ANIOPOL"))
+    End Sub
+
+    <Fact>
+    Public Sub Eliminar_Documento_Tercero_BorraElDocumento_SalvoSiEstaAplicadoOSinNumero()
+        Sql("INSERT INTO tbl_DocTerc (SucId, NumDoc, DAplicContab) VALUES ('" & Suc & "', 5, 0), ('" & Suc & "', 6, 1); INSERT INTO tbl_DocTercDet VALUES ('" & Suc & "', 5, 1), ('" & Suc & "', 6, 2);" &
+            "INSERT INTO tbl_DocTerDetArch VALUES ('" & Suc & "', 5, 'a.pdf'); INSERT INTO TBL_PASIVPERDET VALUES ('" & Suc & "', 5, 'R5')")
+        Dim s = Ellevex()
+        Assert.False(s.Eliminar_Documento_Tercero(0))
+        Assert.False(s.Eliminar_Documento_Tercero(6))
+        Assert.True(s.Eliminar_Documento_Tercero(5))
+        Assert.Equal("6", Valores("NumDoc", "tbl_DocTerc"))
+        Assert.Equal("6", Valores("NumDoc", "tbl_DocTercDet"))
+        Assert.Equal("", Valores("NumDoc", "tbl_DocTerDetArch"))
+        Assert.Equal(" 0 ", Valores("SUCDOC || ' ' || NUMDOC || ' ' || REFDOC", "TBL_PASIVPERDET"))
+    End Sub
+
+    <Fact>
+    Public Sub Eliminar_Cheque_Transferencia_BorraElCheque_SalvoSiEstaAplicadoOLeFaltaClave()
+        Sql("INSERT INTO tbl_Cheque (SucId, TipoEgreso, ChqBanId, ChqBanNoCue, NoCheque, DAplicContab) VALUES ('" & Suc & "', 'C', 'B1', 'C1', '10', 0), ('" & Suc & "', 'C', 'B1', 'C1', '11', 1);" &
+            "INSERT INTO tbl_ChequeDet VALUES ('" & Suc & "', 'C', 'B1', 'C1', '10', 1), ('" & Suc & "', 'C', 'B1', 'C1', '11', 2)")
+        Dim s = Ellevex()
+        Assert.False(s.Eliminar_Cheque_Transferencia("B1", "C1", "", "C"))
+        Assert.False(s.Eliminar_Cheque_Transferencia("B1", "C1", "11", "C"))
+        Assert.True(s.Eliminar_Cheque_Transferencia("B1", "C1", "10", "C"))
+        Assert.Equal("11", Valores("NoCheque", "tbl_Cheque"))
+        Assert.Equal("11", Valores("NoCheque", "tbl_ChequeDet"))
+    End Sub
+
+    <Fact>
+    Public Sub Eliminar_Comprobacion_Gastos_BorraLaComprobacion_SalvoSiEstaAplicadaOSinNumero()
+        Sql("INSERT INTO tbl_CompGastos (SucId, NumDoc, DAplicContab) VALUES ('" & Suc & "', 'G1', NULL), ('" & Suc & "', 'G2', 1); INSERT INTO tbl_CompGastosDet VALUES ('" & Suc & "', 'G1', 1), ('" & Suc & "', 'G2', 2)")
+        Dim s = Ellevex()
+        Assert.False(s.Eliminar_Comprobacion_Gastos(""))
+        Assert.False(s.Eliminar_Comprobacion_Gastos("G2"))
+        Assert.True(s.Eliminar_Comprobacion_Gastos("G1"))
+        Assert.Equal("G2", Valores("NumDoc", "tbl_CompGastos"))
+        Assert.Equal("G2", Valores("NumDoc", "tbl_CompGastosDet"))
+    End Sub
+End Class
