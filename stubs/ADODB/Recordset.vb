@@ -123,7 +123,9 @@ Public Class Recordset
         End Get
         Set(value As Object)
             filtro = value
-            Dim partes = Regex.Matches(CStr(value), "(\w+)\s*=\s*(?:'((?:[^']|'')*)'|(-?[\d.]+))").Cast(Of Match)().ToList()
+            Const Parte As String = "(\w+)\s*=\s*(?:'((?:[^']|'')*)'|(-?[\d.]+))"
+            If Not Regex.IsMatch(CStr(value), "^\s*(?:" & Parte & "(?:\s+AND\s+|\s*$))*$", RegexOptions.IgnoreCase) Then Throw New ArgumentException("Filtro no válido: " & CStr(value))
+            Dim partes = Regex.Matches(CStr(value), Parte).Cast(Of Match)().ToList()
             vista = filas.Where(Function(f) partes.All(Function(p) Coincide(f.Valores(Fields(p.Groups(1).Value).Indice), p))).ToList()
             pos = 0
         End Set

@@ -128,4 +128,135 @@ Public Class EllevexTests
         Assert.Equal("G2", Valores("NumDoc", "tbl_CompGastos"))
         Assert.Equal("G2", Valores("NumDoc", "tbl_CompGastosDet"))
     End Sub
+
+    ' Stores in documentos a posted document 1 and an unposted 2 of the branch and a posted 3 of another; gives
+    ' "key PolNum DIAPOL/MESPOL/ANIOPOL" for each row that recibir returns.
+    Private Function Recibe(documentos As String, clave As String, recibir As Func(Of Byte())) As String
+        Sql("INSERT INTO " & documentos & " (SucId, " & clave & ", PolFecha, PolNum, DAplicContab) VALUES ('" & Suc & "', '1', '2026-03-05 00:00:00', 40, 1), ('" & Suc & "', '2', NULL, NULL, 0), ('001.002.000.000', '3', '2026-03-05 00:00:00', 41, 1)")
+        Return String.Join(",", Tabla(recibir.Invoke()).Rows.Cast(Of DataRow).Select(Function(r) $"{r(clave)} {r("PolNum")} {r("DIAPOL")}/{r("MESPOL")}/{r("ANIOPOL")}"))
+    End Function
+
+    <Fact>
+    Public Sub Enviar_Documentos_Terceros_GrabaElDocumentoConSuDetalle_YDejaElAplicado()
+        Sql("INSERT INTO tbl_DocTerc (SucId, NumDoc, DAplicContab, Concepto) VALUES ('SUC', 6, 1, 'contab'), ('SUC', 5, 0, 'antes'); INSERT INTO tbl_DocTercDet VALUES ('SUC', 5, 1), ('SUC', 6, 2)".Replace("SUC", Suc))
+        Ellevex().Enviar_Documentos_Terceros(Datos("SucId,NumDoc,Concepto", {Suc, 5L, "nuevo"}, {Suc, 6L, "otro"}), Datos("SucId,NumDoc,Importe", {Suc, 5L, 10.0}, {Suc, 5L, 20.0}, {Suc, 6L, 99.0}))
+        Assert.Equal("5 nuevo,6 contab", Valores("NumDoc || ' ' || Concepto", "tbl_DocTerc"))
+        Assert.Equal("5 10.0,5 20.0,6 2.0", Valores("NumDoc || ' ' || Importe", "tbl_DocTercDet"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_Documentos_Terceros_DevuelveLosDeLaSucursal()
+        Assert.Equal("1 40 5/3/2026,2  //", Recibe("tbl_DocTerc", "NumDoc", AddressOf Ellevex().Recibir_Documentos_Terceros))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_Comprobacion_Gastos_GrabaLaComprobacionConSuDetalle_YDejaLaAplicada()
+        Sql("INSERT INTO tbl_CompGastos (SucId, NumDoc, DAplicContab, Concepto) VALUES ('SUC', 'G2', 1, 'contab'), ('SUC', 'G1', 0, 'antes'); INSERT INTO tbl_CompGastosDet VALUES ('SUC', 'G1', 1), ('SUC', 'G2', 2)".Replace("SUC", Suc))
+        Ellevex().Enviar_Comprobacion_Gastos(Datos("SucId,NumDoc,Concepto", {Suc, "G1", "nuevo"}, {Suc, "G2", "otro"}), Datos("SucId,NumDoc,Importe", {Suc, "G1", 10.0}, {Suc, "G1", 20.0}, {Suc, "G2", 99.0}))
+        Assert.Equal("G1 nuevo,G2 contab", Valores("NumDoc || ' ' || Concepto", "tbl_CompGastos"))
+        Assert.Equal("G1 10.0,G1 20.0,G2 2.0", Valores("NumDoc || ' ' || Importe", "tbl_CompGastosDet"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_Comprobacion_Gastos_DevuelveLasDeLaSucursal()
+        Assert.Equal("1 40 5/3/2026,2  //", Recibe("tbl_CompGastos", "NumDoc", AddressOf Ellevex().Recibir_Comprobacion_Gastos))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_Aumentos_Disminuciones_GrabaElDocumentoConSuDetalle_YDejaElAplicado()
+        Sql("INSERT INTO tbl_AumDis (SucId, NumDoc, DAplicContab, Concepto) VALUES ('SUC', 6, 1, 'contab'), ('SUC', 5, 0, 'antes'); INSERT INTO tbl_AumDisDet VALUES ('SUC', 5, 1), ('SUC', 6, 2)".Replace("SUC", Suc))
+        Ellevex().Enviar_Aumentos_Disminuciones(Datos("SucId,NumDoc,Concepto", {Suc, 5L, "nuevo"}, {Suc, 6L, "otro"}), Datos("SucId,NumDoc,Importe", {Suc, 5L, 10.0}, {Suc, 5L, 20.0}, {Suc, 6L, 99.0}))
+        Assert.Equal("5 nuevo,6 contab", Valores("NumDoc || ' ' || Concepto", "tbl_AumDis"))
+        Assert.Equal("5 10.0,5 20.0,6 2.0", Valores("NumDoc || ' ' || Importe", "tbl_AumDisDet"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_Aumentos_Disminuciones_DevuelveLosDeLaSucursal()
+        Assert.Equal("1 40 5/3/2026,2  //", Recibe("tbl_AumDis", "NumDoc", AddressOf Ellevex().Recibir_Aumentos_Disminuciones))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_Bancos_Chequeras_ReemplazaLosDeLaSucursal()
+        Sql("INSERT INTO tbl_CatBan VALUES ('SUC', 'B9', '009', 'Viejo'), ('001.002.000.000', 'B8', '008', 'Otro'); INSERT INTO tbl_CatCheq VALUES ('SUC', 'B9', 'C9', '1109')".Replace("SUC", Suc))
+        Ellevex().Enviar_Bancos_Chequeras(Datos("SucId,BANID,cvesat,Nombre", {Suc, "B1", "002", "Uno"}, {Suc, "B2", "012", "Dos"}), Datos("SucId,ChqBanId,ChqBanNoCue,ChqCueNumero", {Suc, "B1", "C1", "1101"}))
+        Assert.Equal("001.001.000.000 B1 002,001.001.000.000 B2 012,001.002.000.000 B8 008", Valores("SucId || ' ' || BANID || ' ' || cvesat", "tbl_CatBan"))
+        Assert.Equal("B1 C1 1101", Valores("ChqBanId || ' ' || ChqBanNoCue || ' ' || ChqCueNumero", "tbl_CatCheq"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_Bancos_Chequeras_DevuelveLasChequerasConLaClaveSatDeSuBanco()
+        Sql("INSERT INTO tbl_CatBan VALUES ('SUC', 'B1', '002', 'Uno'); INSERT INTO tbl_CatCheq VALUES ('SUC', 'B1', 'C1', '1101'), ('SUC', 'B7', 'C7', '1107'), ('001.002.000.000', 'B1', 'C2', '1102')".Replace("SUC", Suc))
+        Dim fila = Tabla(Ellevex().Recibir_Bancos_Chequeras()).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("B1 C1 1101 002", fila("ChqBanId") & " " & fila("ChqBanNoCue") & " " & fila("ChqCueNumero") & " " & fila("cvesat"))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_Cheques_Transferencias_GrabaElChequeConSuDetalle_YDejaElAplicado()
+        Sql(("INSERT INTO tbl_Cheque (SucId, TipoEgreso, ChqBanId, ChqBanNoCue, NoCheque, DAplicContab, Concepto) VALUES ('SUC', 'C', 'B1', 'C1', '11', 1, 'contab'), ('SUC', 'C', 'B1', 'C1', '10', 0, 'antes');" &
+            "INSERT INTO tbl_ChequeDet VALUES ('SUC', 'C', 'B1', 'C1', '10', 1), ('SUC', 'C', 'B1', 'C1', '11', 2)").Replace("SUC", Suc))
+        Const Cheque As String = "SucId,TipoEgreso,ChqBanId,ChqBanNoCue,NoCheque,"
+        Ellevex().Enviar_Cheques_Transferencias(Datos(Cheque & "Concepto", {Suc, "C", "B1", "C1", "10", "nuevo"}, {Suc, "C", "B1", "C1", "11", "otro"}),
+                                                Datos(Cheque & "Importe", {Suc, "C", "B1", "C1", "10", 10.0}, {Suc, "C", "B1", "C1", "10", 20.0}, {Suc, "C", "B1", "C1", "11", 99.0}))
+        Assert.Equal("10 nuevo,11 contab", Valores("NoCheque || ' ' || Concepto", "tbl_Cheque"))
+        Assert.Equal("10 10.0,10 20.0,11 2.0", Valores("NoCheque || ' ' || Importe", "tbl_ChequeDet"))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_ChequesTransferencias_Archivos_ReemplazaLosDeCadaCheque()
+        Sql("INSERT INTO TBL_CHEQUEARCH VALUES ('SUC', 'B1', 'C1', '10', 'viejo.pdf'), ('SUC', 'B1', 'C1', '12', 'otro.pdf')".Replace("SUC", Suc))
+        Ellevex().Enviar_ChequesTransferencias_Archivos(Datos("SucId,CHQBANID,CHQBANNOCUE,NOCHEQUE,Archivo", {Suc, "B1", "C1", "10", "a.pdf"}, {Suc, "B1", "C1", "10", "b.pdf"}, {Suc, "B1", "C1", "11", "c.pdf"}))
+        Assert.Equal("10 a.pdf,10 b.pdf,11 c.pdf,12 otro.pdf", Valores("NOCHEQUE || ' ' || Archivo", "TBL_CHEQUEARCH"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_Cheques_Transferencias_DevuelveLosDeLaSucursal()
+        Assert.Equal("1 40 5/3/2026,2  //", Recibe("tbl_Cheque", "NoCheque", AddressOf Ellevex().Recibir_Cheques_Transferencias))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_Cargos_Abonos_Bancarios_GrabaElMovimientoConSuDetalle_YDejaElAplicado()
+        Sql("INSERT INTO tbl_RetDep_Banco (SucId, NoDoc, DAplicContab, Concepto) VALUES ('SUC', '16', 1, 'contab'), ('SUC', '15', 0, 'antes'); INSERT INTO tbl_RetDep_BancoDet VALUES ('SUC', '15', 1), ('SUC', '16', 2)".Replace("SUC", Suc))
+        Ellevex().Enviar_Cargos_Abonos_Bancarios(Datos("SucId,NoDoc,Concepto", {Suc, "15", "nuevo"}, {Suc, "16", "otro"}), Datos("SucId,NoDoc,Importe", {Suc, "15", 10.0}, {Suc, "15", 20.0}, {Suc, "16", 99.0}))
+        Assert.Equal("15 nuevo,16 contab", Valores("NoDoc || ' ' || Concepto", "tbl_RetDep_Banco"))
+        Assert.Equal("15 10.0,15 20.0,16 2.0", Valores("NoDoc || ' ' || Importe", "tbl_RetDep_BancoDet"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_Cargos_Abonos_Bancarios_DevuelveLosAplicados()
+        Assert.Equal("1 40 5/3/2026", Recibe("tbl_RetDep_Banco", "NoDoc", AddressOf Ellevex().Recibir_Cargos_Abonos_Bancarios))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_Traspasos_Entre_Bancos_GrabaLosTraspasos_YDejaElAplicado()
+        Sql("INSERT INTO tbl_Traspasos (SucId, NoDoc, DAplicContab, Importe) VALUES ('SUC', '2', 1, 1), ('SUC', '1', 0, 5)".Replace("SUC", Suc))
+        Ellevex().Enviar_Traspasos_Entre_Bancos(Datos("SucId,NoDoc,Importe", {"otra", "1", 10.0}, {Suc, "2", 20.0}, {Suc, "3", 30.0}))
+        Assert.Equal("SUC 1 10.0,SUC 2 1.0,SUC 3 30.0".Replace("SUC", Suc), Valores("SucId || ' ' || NoDoc || ' ' || Importe", "tbl_Traspasos"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_Traspasos_Entre_Bancos_DevuelveLosDeLaSucursal()
+        Assert.Equal("1 40 5/3/2026,2  //", Recibe("tbl_Traspasos", "NoDoc", AddressOf Ellevex().Recibir_Traspasos_Entre_Bancos))
+    End Sub
+
+    <Fact>
+    Public Sub Enviar_Resumen_Ingresos_GrabanCadaDia_SalvoElDeVentasAplicadas()
+        Sql("INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, DAplicContab) VALUES ('SUC', '2026-03-06 00:00:00', 1, 1); INSERT INTO tbl_Gasto VALUES ('SUC', '2026-03-05 00:00:00', 9), ('SUC', '2026-03-06 00:00:00', 8)".Replace("SUC", Suc))
+        Dim dias = Datos("DIA,MES,ANIO", {5, 3, 2026}, {6, 3, 2026})
+        Dim detalle = Datos("SucId,FECHA,DIA,MES,ANIO,CueNumero,Importe", {Suc, Dia5, 5, 3, 2026, "1101", 10.0}, {Suc, Dia5, 5, 3, 2026, "1102", 20.0}, {Suc, Dia6, 6, 3, 2026, "1103", 30.0})
+        Dim s = Ellevex()
+        s.Enviar_Resumen_Ingresos_Aplicaciones_Bancos(dias, detalle)
+        s.Enviar_Resumen_Ingresos_Gastos(dias, detalle)
+        s.Enviar_Resumen_Ingresos_Retiros(dias, detalle)
+        Assert.Equal("2026-03-05 00:00:00 10.0,2026-03-05 00:00:00 20.0", Valores("Fecha || ' ' || Importe", "tbl_IngAplicacion"))
+        Assert.Equal("2026-03-05 00:00:00 10.0,2026-03-05 00:00:00 20.0,2026-03-06 00:00:00 8.0", Valores("Fecha || ' ' || Importe", "tbl_Gasto"))
+        Assert.Equal("1101 10.0,1102 20.0", Valores("CueNumero || ' ' || Importe", "tbl_Retiro"))
+    End Sub
+
+    <Fact>
+    Public Sub Recibir_Ingresos_Entradas_DevuelveCadaPolizaDeVentasDeLaSucursalUnaVez()
+        Sql(("INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, PolFecha, PolNum, DAplicContab) VALUES ('SUC', '2026-03-05 00:00:00', 1, '2026-03-07 00:00:00', 4, 1), ('SUC', '2026-03-05 00:00:00', 2, '2026-03-07 00:00:00', 4, 1)," &
+            "('SUC', '2026-03-06 00:00:00', 3, NULL, NULL, 0), ('001.002.000.000', '2026-03-05 00:00:00', 4, '2026-03-07 00:00:00', 5, 1)").Replace("SUC", Suc))
+        Dim filas = Tabla(Ellevex().Recibir_Ingresos_Entradas()).Rows.Cast(Of DataRow).Select(Function(r) $"{r("DIA")}/{r("MES")}/{r("ANIO")} {r("DIAPOL")} {r("PolNum")}")
+        Assert.Equal("5/3/2026 7 4,6/3/2026  ", String.Join(",", filas.OrderBy(Function(f) f)))
+    End Sub
 End Class
