@@ -8,8 +8,8 @@ Public Class EllevexTests
 
     <Fact>
     Public Sub Enviar_Ingresos_Entradas_GrabaCadaDiaConSuDetalleYFolios()
-        Sql("INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, ACT, DAplicContab) VALUES ('" & Suc & "', '2026-03-05 00:00:00', 9, '1', 0), ('" & Suc & "', '2026-03-05 00:00:00', 8, '1', 1);" &
-            "INSERT INTO tbl_IngOrigen VALUES ('" & Suc & "', '2026-03-05 00:00:00', 9, 1), ('" & Suc & "', '2026-03-05 00:00:00', 8, 2)")
+        Sql("INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, ACT, DAplicContab) VALUES ('" & Suc & "', '2026-03-06 00:00:00', 9, '1', 0), ('" & Suc & "', '2026-03-05 00:00:00', 8, '1', 1);" &
+            "INSERT INTO tbl_IngOrigen VALUES ('" & Suc & "', '2026-03-06 00:00:00', 9, 1), ('" & Suc & "', '2026-03-05 00:00:00', 8, 2)")
         Ellevex().Enviar_Ingresos_Entradas(Datos(Ingreso, {Suc, 1L, Dia5, 5, 3, 2026, "0", "A", "10", "12", 0, 100.0}, {Suc, 1L, Dia6, 6, 3, 2026, "0", "A", "13", "", 0, 50.0}),
                                            Datos(Detalle, {Suc, 1L, Dia5, 5, 3, 2026, 60.0}, {Suc, 1L, Dia5, 5, 3, 2026, 40.0}, {Suc, 1L, Dia6, 6, 3, 2026, 50.0}),
                                            Datos(Detalle, {Suc, 1L, Dia5, 5, 3, 2026, 100.0}, {Suc, 1L, Dia6, 6, 3, 2026, 50.0}))
