@@ -76,12 +76,12 @@ Public Class EllevexTests
 
     <Fact>
     Public Sub Enviar_EdoCuenta_Bancarios_GrabaElMes_YBorraLoQueYaNoVieneSinConciliar()
-        Sql("INSERT INTO TblCuentaBanD (IDBANCO, CHQBANNOCUE, FECHAMOV, Consecutivo, CONCILIA, Importe) VALUES ('B1', 'C1', '2026-03-31 00:00:00', '1', NULL, 1), ('B1', 'C1', '2026-03-31 00:00:00', 'X', '', 2), ('B1', 'C1', '2026-03-31 00:00:00', 'Y', 'C', 3), ('B1', 'C1', '2026-02-28 00:00:00', 'Z', NULL, 4)")
+        Sql("INSERT INTO TblCuentaBanD (IDBANCO, CHQBANNOCUE, FECHAMOV, Consecutivo, CONCILIA, Importe) VALUES ('B1', 'C1', '2026-03-31 00:00:00', '1', 'C', 1), ('B1', 'C1', '2026-03-31 00:00:00', 'X', '', 2), ('B1', 'C1', '2026-03-31 00:00:00', 'Y', 'C', 3), ('B1', 'C1', '2026-02-28 00:00:00', 'Z', NULL, 4)")
         Dim corte As New Date(2026, 3, 31)
         Ellevex().Enviar_EdoCuenta_Bancarios(Datos("IDBANCO,CHQBANNOCUE,MES,ANIO,FECHAMOV,Completo", {"B1", "C1", 3, 2026, corte, 1}),
                                              Datos("IDBANCO,CHQBANNOCUE,DIA,MES,ANIO,Consecutivo,FECHAMOV,FECHA,Importe,CONCILIA", {"B1", "C1", 5, 3, 2026, "1", corte, corte, 100.0, "Z"}, {"B1", "C1", 6, 3, 2026, "2", corte, corte, 200.0, "Z"}))
         Assert.Equal("B1 C1 2026-03-31 00:00:00 1", Valores("IDBANCO || ' ' || CHQBANNOCUE || ' ' || FECHAMOV || ' ' || Completo", "TblCuentaBanG"))
-        Assert.Equal("1 2026-03-05 00:00:00 100.0 1 -,2 2026-03-06 00:00:00 200.0 1 -,Y - 3.0 - C,Z - 4.0 - -", Valores("Consecutivo || ' ' || IFNULL(FECHA, '-') || ' ' || Importe || ' ' || IFNULL(ACT, '-') || ' ' || IFNULL(CONCILIA, '-')", "TblCuentaBanD"))
+        Assert.Equal("1 2026-03-05 00:00:00 100.0 1 C,2 2026-03-06 00:00:00 200.0 1 -,Y - 3.0 - C,Z - 4.0 - -", Valores("Consecutivo || ' ' || IFNULL(FECHA, '-') || ' ' || Importe || ' ' || IFNULL(ACT, '-') || ' ' || IFNULL(CONCILIA, '-')", "TblCuentaBanD"))
     End Sub
 
     <Fact>

@@ -62,7 +62,7 @@ Public MustInherit Class Prueba
 
     ' The values of an expression over the rows of a table of the company database, sorted, joined by ",".
     Protected Function Valores(expresion As String, tabla As String) As String
-        Return CStr(Sql("SELECT IFNULL(group_concat(v), '') FROM (SELECT " & expresion & " AS v FROM " & tabla & " ORDER BY 1)"))
+        Return CStr(Sql("SELECT IFNULL(group_concat(IFNULL(v, 'NULL')), '') FROM (SELECT " & expresion & " AS v FROM " & tabla & " ORDER BY 1)"))
     End Function
 
     ' The values of a column of a downloaded recordset, in their order, joined by ",".
