@@ -435,6 +435,8 @@ Public Function Recibir_Archivo(ByVal NombreArchivo As String) As Byte()
 <SoapHeader("sucursal", Direction:=SoapHeaderDirection.In)> _
 Public Function DescargarArchivo(ByVal NombreArchivo As String, ByVal CarpetaDestino As String) As Byte()
 
+        Validar_Entrada_Sucursal()
+
         Dim Ruta As String
 
         Ruta = My.Settings.UbicacionConffya & _

@@ -211,6 +211,9 @@ Partial Public Class ServicioWebConffya
     <WebMethod()> _
     <SoapHeader("sucursal", Direction:=SoapHeaderDirection.In)> _
     Public Function SubirArchivo(ByVal datos() As Byte, ByVal NombreArchivo As String, ByVal CarpetaDestino As String) As Long
+
+        Validar_Entrada_Sucursal()
+
         Dim raiz As String = My.Settings.UbicacionConffya & "CONTABLE\" & Format(sucursal.Empresa, "000") & "-" & sucursal.Anio
         Dim dir As String = raiz & "\" & CarpetaDestino
         If Not RutaDentroDe(dir, raiz) OrElse (NombreArchivo IsNot Nothing AndAlso Not RutaDentroDe(dir & "\" & NombreArchivo, dir)) Then
@@ -267,6 +270,7 @@ Partial Public Class ServicioWebConffya
         Finally
             cn.Close()
         End Try
+        Return 1
 
     End Function
 

@@ -43,6 +43,9 @@ Public Class ConffyaTests
         Assert.Equal({CByte(4)}, File.ReadAllBytes(Carpeta & "CONTABLE/001-2026/Facturas/d.xml"))
         Assert.Equal({CByte(5)}, File.ReadAllBytes(Carpeta & "CONTABLE/001-2026/Facturas/Marzo/e.xml"))
         Assert.False(File.Exists(Carpeta & "CONTABLE/001-2026/Facturas/f.xml"))
+        Cabecera.Clave = "otra"
+        Assert.Equal(SoapException.ClientFaultCode, Assert.Throws(Of SoapException)(Sub() s.SubirArchivo({6}, "g.xml", "Facturas")).Code)
+        Assert.False(File.Exists(Carpeta & "CONTABLE/001-2026/Facturas/g.xml"))
     End Sub
 
     <Fact>
@@ -57,6 +60,8 @@ Public Class ConffyaTests
         File.WriteAllBytes(Carpeta & "CONTABLE/001-2026/Facturas/d.xml", {9})
         Assert.Equal({CByte(9)}, Conffya().Recibir_ArchivoEn("d.xml", "Facturas"))
         Assert.Equal({CByte(9)}, Conffya().DescargarArchivo("d.xml", "Facturas"))
+        Cabecera.Clave = "otra"
+        Assert.Equal(SoapException.ClientFaultCode, Assert.Throws(Of SoapException)(Sub() Conffya().DescargarArchivo("d.xml", "Facturas")).Code)
     End Sub
 
     <Fact>
@@ -77,7 +82,7 @@ Public Class ConffyaTests
 
     <Fact>
     Public Sub Enviar_DocumentosCFDI_GrabaPorSucursalYNombre_YNoCambiaLaValidacion()
-        Conffya().Enviar_DocumentosCFDI(Datos("SUCID,NOMBRE,VALIDACION,VALIDO", {Suc, "f1.xml", "ok", 1L}))
+        Assert.Equal(1L, Conffya().Enviar_DocumentosCFDI(Datos("SUCID,NOMBRE,VALIDACION,VALIDO", {Suc, "f1.xml", "ok", 1L})))
         Conffya().Enviar_DocumentosCFDI(Datos("SUCID,NOMBRE,VALIDACION,VALIDO", {Suc, "f1.xml", "otra", 0L}, {Suc, "f2.xml", "ok", 1L}))
         Assert.Equal("f1.xml ok 1,f2.xml ok 1", Valores("NOMBRE || ' ' || VALIDACION || ' ' || VALIDO", "TBL_ARCHIVOSCFD WHERE SUCID = '" & Suc & "'"))
     End Sub
