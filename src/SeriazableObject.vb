@@ -14,7 +14,9 @@ Public Class RsSerializable
     Public Shared Function SerializarRs(rs As ADODB.Recordset) As Byte()
         Dim memStream As New ADODB.Stream
         rs.Save(memStream)
-        Return memStream.Read(memStream.Size)
+        memStream.Position = 0
+        SerializarRs = memStream.Read(memStream.Size)
+        memStream.Close()
     End Function
 
     Public Shared Function DeserializarRs(datos As Byte()) As ADODB.Recordset

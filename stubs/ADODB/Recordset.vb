@@ -154,7 +154,6 @@ Public Class Recordset
         Next
         Dim datos As IO.MemoryStream = Destination.Contenido()
         dt.WriteXml(datos, XmlWriteMode.WriteSchema)
-        datos.Position = 0
     End Sub
 End Class
 

@@ -1,5 +1,5 @@
-' Stand-in for ADODB.Stream (see README): bytes in memory, where Recordset.Save writes and
-' Recordset.Open reads.
+' Stand-in for ADODB.Stream (see README): bytes in memory, where Recordset.Save writes (leaving the
+' position after what it wrote) and Recordset.Open reads.
 
 Public Class Stream
     Private datos As IO.MemoryStream
@@ -34,6 +34,10 @@ Public Class Stream
         datos.Read(leidos, 0, leidos.Length)
         Return leidos
     End Function
+
+    Public Sub Close()
+        datos = Nothing
+    End Sub
 
     ' The bytes themselves, for Recordset.Save (a closed stream is opened) and Recordset.Open.
     Friend Function Contenido() As IO.MemoryStream
