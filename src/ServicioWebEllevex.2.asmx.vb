@@ -337,6 +337,8 @@ Partial Public Class ServicioWebEllevex
 
                     End While
 
+                    rsDet.Close()
+
                 End If
 
                 rs.Close()
@@ -515,9 +517,9 @@ Partial Public Class ServicioWebEllevex
         Try
 
             Dim rs As New Recordset
-            ' The inner join returns only checkbooks whose ChqBanId matches a bank in tbl_catban,
-            ' and takes cvesat from that bank.
-            rs.Open("SELECT tbl_CatCheq.SucId, ChqBanId, ChqBanNoCue, ChqCueNumero,tbl_catban.cvesat FROM tbl_CatCheq inner join tbl_catban on tbl_CatCheq.ChqBanId = tbl_catban.BANID WHERE tbl_CatCheq.SucId = '" & Texto_Sql(sucId) & "' ", conEmpresa, 3, 1)
+            ' The inner join returns only checkbooks whose ChqBanId matches a bank of the same branch
+            ' in tbl_catban, and takes cvesat from that bank.
+            rs.Open("SELECT tbl_CatCheq.SucId, ChqBanId, ChqBanNoCue, ChqCueNumero,tbl_catban.cvesat FROM tbl_CatCheq inner join tbl_catban on tbl_CatCheq.ChqBanId = tbl_catban.BANID and tbl_CatCheq.SucId = tbl_catban.SucId WHERE tbl_CatCheq.SucId = '" & Texto_Sql(sucId) & "' ", conEmpresa, 3, 1)
 
             If rs.RecordCount = 0 Then
 
@@ -626,6 +628,8 @@ Partial Public Class ServicioWebEllevex
                         rsCGD.MoveNext()
 
                     End While
+
+                    rsDet.Close()
 
                 End If
 

@@ -197,6 +197,7 @@ Partial Public Class ServicioWebEllevex
                         rs_TempDet.Update()
                         rs_TempD.MoveNext()
                     End While
+                    rs_TempDet.Close()
 
                 End If
 

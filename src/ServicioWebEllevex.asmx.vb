@@ -163,6 +163,7 @@ Partial Public Class ServicioWebEllevex
                         rsdDet.Update()
                         rsDet.MoveNext()
                     End While
+                    rsdDet.Close()
                 End If
                 ' Must be closed before the next loop iteration reopens updRs.
                 updRs.Close()
@@ -501,6 +502,7 @@ Partial Public Class ServicioWebEllevex
                         rsdDet.Update()
                         rsDet.MoveNext()
                     End While
+                    rsdDet.Close()
                 End If
                 updRs.Close()
                 cn.CommitTrans()

@@ -185,7 +185,7 @@ Public Class EllevexTests
 
     <Fact>
     Public Sub Recibir_Bancos_Chequeras_DevuelveLasChequerasConLaClaveSatDeSuBanco()
-        Sql("INSERT INTO tbl_CatBan VALUES ('SUC', 'B1', '002', 'Uno'); INSERT INTO tbl_CatCheq VALUES ('SUC', 'B1', 'C1', '1101'), ('SUC', 'B7', 'C7', '1107'), ('001.002.000.000', 'B1', 'C2', '1102')".Replace("SUC", Suc))
+        Sql("INSERT INTO tbl_CatBan VALUES ('SUC', 'B1', '002', 'Uno'), ('001.002.000.000', 'B1', '099', 'Otro'); INSERT INTO tbl_CatCheq VALUES ('SUC', 'B1', 'C1', '1101'), ('SUC', 'B7', 'C7', '1107'), ('001.002.000.000', 'B1', 'C2', '1102')".Replace("SUC", Suc))
         Dim fila = Tabla(Ellevex().Recibir_Bancos_Chequeras()).Rows.Cast(Of DataRow).Single()
         Assert.Equal("B1 C1 1101 002", fila("ChqBanId") & " " & fila("ChqBanNoCue") & " " & fila("ChqCueNumero") & " " & fila("cvesat"))
     End Sub
