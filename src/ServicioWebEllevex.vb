@@ -23,57 +23,59 @@ Partial Public Class ServicioWebEllevex
 
         cnn = Abrir_Conexion_Empresa()
 
-        Dim da As New System.Data.OleDb.OleDbDataAdapter
-        Dim dt As New DataTable
-        da.Fill(dt, rs.Clone(ADODB.LockTypeEnum.adLockUnspecified))
+        ' The deletes of the days sent and the rows that replace them are one transaction, so a
+        ' failure anywhere leaves those days as they were.
+        cnn.BeginTrans()
+        Dim transCommited As Boolean = True
+        Try
+            Dim da As New System.Data.OleDb.OleDbDataAdapter
+            Dim dt As New DataTable
+            da.Fill(dt, rs.Clone(ADODB.LockTypeEnum.adLockUnspecified))
 
-        Dim oque = From r In dt _
-                   Group By rA = CType(r.Item("FECHA"), DateTime), Mes = CInt(r.Item("MES")), Dia = CInt(r.Item("DIA")), Annio = CInt(r.Item("ANIO")) _
-                        Into xxxx = Group _
-                   Select (New With {rA, Mes, Dia, Annio})
+            Dim oque = From r In dt _
+                       Group By rA = CType(r.Item("FECHA"), DateTime), Mes = CInt(r.Item("MES")), Dia = CInt(r.Item("DIA")), Annio = CInt(r.Item("ANIO")) _
+                            Into xxxx = Group _
+                       Select (New With {rA, Mes, Dia, Annio})
 
-        Dim oSQL As String = ""
-        Dim _where As String = ""
+            Dim oSQL As String = ""
+            Dim _where As String = ""
 
-        For Each i In oque
-            _where = "tbl_IngresoVntDet.SucId = '" & sucId & "'" & _
-                " AND tbl_IngresoVntDet.Fecha = " & _
-                "CONVERT(datetime, '" & Format(New Date(i.Annio, i.Mes, i.Dia), "yyyy-MM-dd") & "',102)" & _
-                " AND (ISNULL(tbl_IngresoVntDet.DAplicContab,0) = 0)" & _
-                " AND (ISNULL(tbl_IngresoVntDet.DOCCOBRANZA,0) = 0)" & _
-                " AND tbl_IngresoVntDet.ACT = '1' "
-            oSQL = "DELETE tbl_IngOrigen FROM tbl_IngOrigen, " & _
-                                "tbl_IngresoVntDet WHERE " & _
-                                "tbl_IngresoVntDet.SucId = tbl_IngOrigen.sucid and " & _
-                                "tbl_IngresoVntDet.fecha = tbl_IngOrigen.fecha and " & _
-                                "tbl_IngresoVntDet.NODET = tbl_IngOrigen.NODET AND " & _
-                                _where
-            cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
-            oSQL = "DELETE tbl_IngFormaPago FROM tbl_IngFormaPago, " & _
-                                "tbl_IngresoVntDet WHERE " & _
-                                "tbl_IngresoVntDet.SucId = tbl_IngFormaPago.sucid and " & _
-                                "tbl_IngresoVntDet.fecha = tbl_IngFormaPago.fecha and " & _
-                                "tbl_IngresoVntDet.NODET = tbl_IngFormaPago.NODET AND " & _
-                                _where
-            cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
-            oSQL = "DELETE FROM tbl_IngresoVntDet WHERE " & _
-                                _where
-            cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
-        Next
-        Dim rsEnc As ADODB.Recordset
-        Dim t As ADODB.Recordset
+            For Each i In oque
+                _where = "tbl_IngresoVntDet.SucId = '" & sucId & "'" & _
+                    " AND tbl_IngresoVntDet.Fecha = " & _
+                    "CONVERT(datetime, '" & Format(New Date(i.Annio, i.Mes, i.Dia), "yyyy-MM-dd") & "',102)" & _
+                    " AND (ISNULL(tbl_IngresoVntDet.DAplicContab,0) = 0)" & _
+                    " AND (ISNULL(tbl_IngresoVntDet.DOCCOBRANZA,0) = 0)" & _
+                    " AND tbl_IngresoVntDet.ACT = '1' "
+                oSQL = "DELETE tbl_IngOrigen FROM tbl_IngOrigen, " & _
+                                    "tbl_IngresoVntDet WHERE " & _
+                                    "tbl_IngresoVntDet.SucId = tbl_IngOrigen.sucid and " & _
+                                    "tbl_IngresoVntDet.fecha = tbl_IngOrigen.fecha and " & _
+                                    "tbl_IngresoVntDet.NODET = tbl_IngOrigen.NODET AND " & _
+                                    _where
+                cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
+                oSQL = "DELETE tbl_IngFormaPago FROM tbl_IngFormaPago, " & _
+                                    "tbl_IngresoVntDet WHERE " & _
+                                    "tbl_IngresoVntDet.SucId = tbl_IngFormaPago.sucid and " & _
+                                    "tbl_IngresoVntDet.fecha = tbl_IngFormaPago.fecha and " & _
+                                    "tbl_IngresoVntDet.NODET = tbl_IngFormaPago.NODET AND " & _
+                                    _where
+                cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
+                oSQL = "DELETE FROM tbl_IngresoVntDet WHERE " & _
+                                    _where
+                cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
+            Next
+            Dim rsEnc As ADODB.Recordset
+            Dim t As ADODB.Recordset
 
-        rsEnc = New ADODB.Recordset
+            rsEnc = New ADODB.Recordset
 
-        While Not rs.EOF
-            cnn.BeginTrans()
-            Dim transCommited As Boolean = True
-            Try
+            While Not rs.EOF
                 Dim idDet As Long = CLng(rs.Fields("NoDet").Value)
                 Dim sqlBase As String = "WHERE SucId = '" & sucId & "' and NoDet = " & idDet & " AND Fecha = CONVERT(datetime,'" & Format(New Date(rs.Fields("ANIO").Value, rs.Fields("MES").Value, rs.Fields("DIA").Value), "yyyy-MM-dd") & "',102) "
                 oSQL = "DELETE FROM tbl_IngresoVntDet " & sqlBase & " AND (DAplicContab is NULL or DAplicContab = 0)"
                 cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
-                rsEnc.Open("SELECT * FROM tbl_IngresoVntDet " & sqlBase & " AND (DAplicContab is NULL or DAplicContab = 0)", cnn, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                rsEnc.Open("SELECT * FROM tbl_IngresoVntDet " & sqlBase, cnn, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                 If rsEnc.EOF Then
                     rsEnc.AddNew()
                     CopiarRecordset(rs, rsEnc)
@@ -90,6 +92,7 @@ Partial Public Class ServicioWebEllevex
                         rsD.Update()
                         rsDetalle.MoveNext()
                     End While
+                    rsD.Close()
 
                     Dim foliof As Integer
                     Dim foliod As Integer
@@ -120,21 +123,22 @@ Partial Public Class ServicioWebEllevex
                         rsF.Update()
                         rsDetalle2.MoveNext()
                     End While
+                    rsF.Close()
 
                 End If
                 rsEnc.Close()
-                cnn.CommitTrans()
+                rs.MoveNext()
+            End While
+            cnn.CommitTrans()
+            transCommited = False
+        Catch ex As Exception
+            If (transCommited) Then
+                cnn.RollbackTrans()
                 transCommited = False
-            Catch ex As Exception
-                If (transCommited) Then
-                    cnn.RollbackTrans()
-                    transCommited = False
-                End If
-                cnn.Close()
-                Throw ex
-            End Try
-            rs.MoveNext()
-        End While
+            End If
+            cnn.Close()
+            Throw ex
+        End Try
         rs.Close()
         cnn.Close()
 
@@ -156,58 +160,60 @@ Partial Public Class ServicioWebEllevex
 
         cnn = Abrir_Conexion_Empresa()
 
-        Dim da As New System.Data.OleDb.OleDbDataAdapter
-        Dim dt As New DataTable
-        da.Fill(dt, rs.Clone(ADODB.LockTypeEnum.adLockUnspecified))
+        ' The deletes of the days sent and the rows that replace them are one transaction, so a
+        ' failure anywhere leaves those days as they were.
+        cnn.BeginTrans()
+        Dim transCommited As Boolean = True
+        Try
+            Dim da As New System.Data.OleDb.OleDbDataAdapter
+            Dim dt As New DataTable
+            da.Fill(dt, rs.Clone(ADODB.LockTypeEnum.adLockUnspecified))
 
-        Dim oque = From r In dt _
-                   Group By rA = CType(r.Item("FECHA"), DateTime), Mes = CInt(r.Item("MES")), Dia = CInt(r.Item("DIA")), Annio = CInt(r.Item("ANIO")) _
-                        Into xxxx = Group _
-                   Select (New With {rA, Mes, Dia, Annio})
+            Dim oque = From r In dt _
+                       Group By rA = CType(r.Item("FECHA"), DateTime), Mes = CInt(r.Item("MES")), Dia = CInt(r.Item("DIA")), Annio = CInt(r.Item("ANIO")) _
+                            Into xxxx = Group _
+                       Select (New With {rA, Mes, Dia, Annio})
 
-        Dim oSQL As String = ""
-        Dim _where As String = ""
+            Dim oSQL As String = ""
+            Dim _where As String = ""
 
-        For Each i In oque
-            _where = "tbl_IngresoVntDet.SucId = '" & sucId & "'" & _
-                " AND tbl_IngresoVntDet.Fecha = " & _
-                "CONVERT(datetime, '" & Format(New Date(i.Annio, i.Mes, i.Dia), "yyyy-MM-dd") & "',102)" & _
-                " AND (ISNULL(tbl_IngresoVntDet.DAplicContab,0) = 0)" & _
-                " AND (ISNULL(tbl_IngresoVntDet.DOCCOBRANZA,0) = 1)" & _
-                " AND tbl_IngresoVntDet.ACT = '1' "
+            For Each i In oque
+                _where = "tbl_IngresoVntDet.SucId = '" & sucId & "'" & _
+                    " AND tbl_IngresoVntDet.Fecha = " & _
+                    "CONVERT(datetime, '" & Format(New Date(i.Annio, i.Mes, i.Dia), "yyyy-MM-dd") & "',102)" & _
+                    " AND (ISNULL(tbl_IngresoVntDet.DAplicContab,0) = 0)" & _
+                    " AND (ISNULL(tbl_IngresoVntDet.DOCCOBRANZA,0) = 1)" & _
+                    " AND tbl_IngresoVntDet.ACT = '1' "
 
-            oSQL = "DELETE tbl_CobranzaDet FROM tbl_CobranzaDet, " & _
-                                "tbl_IngresoVntDet WHERE " & _
-                                "tbl_IngresoVntDet.SucId = tbl_CobranzaDet.sucid and " & _
-                                "tbl_IngresoVntDet.fecha = tbl_CobranzaDet.fecha and " & _
-                                "tbl_IngresoVntDet.NODET = tbl_CobranzaDet.NoDoc AND " & _
-                                _where
-            cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
-            oSQL = "DELETE tbl_IngFormaPago FROM tbl_IngFormaPago, " & _
-                                "tbl_IngresoVntDet WHERE " & _
-                                "tbl_IngresoVntDet.SucId = tbl_IngFormaPago.sucid and " & _
-                                "tbl_IngresoVntDet.fecha = tbl_IngFormaPago.fecha and " & _
-                                "tbl_IngresoVntDet.NODET = tbl_IngFormaPago.NODET AND " & _
-                                _where
-            cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
-            oSQL = "DELETE FROM tbl_IngresoVntDet WHERE " & _
-                                _where
-            cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
-        Next
+                oSQL = "DELETE tbl_CobranzaDet FROM tbl_CobranzaDet, " & _
+                                    "tbl_IngresoVntDet WHERE " & _
+                                    "tbl_IngresoVntDet.SucId = tbl_CobranzaDet.sucid and " & _
+                                    "tbl_IngresoVntDet.fecha = tbl_CobranzaDet.fecha and " & _
+                                    "tbl_IngresoVntDet.NODET = tbl_CobranzaDet.NoDoc AND " & _
+                                    _where
+                cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
+                oSQL = "DELETE tbl_IngFormaPago FROM tbl_IngFormaPago, " & _
+                                    "tbl_IngresoVntDet WHERE " & _
+                                    "tbl_IngresoVntDet.SucId = tbl_IngFormaPago.sucid and " & _
+                                    "tbl_IngresoVntDet.fecha = tbl_IngFormaPago.fecha and " & _
+                                    "tbl_IngresoVntDet.NODET = tbl_IngFormaPago.NODET AND " & _
+                                    _where
+                cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
+                oSQL = "DELETE FROM tbl_IngresoVntDet WHERE " & _
+                                    _where
+                cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
+            Next
 
-        Dim rsEnc As ADODB.Recordset
-        Dim rsCobDet As ADODB.Recordset
+            Dim rsEnc As ADODB.Recordset
+            Dim rsCobDet As ADODB.Recordset
 
-        rsEnc = New ADODB.Recordset
-        While Not rs.EOF
-            cnn.BeginTrans()
-            Dim transCommited As Boolean = True
-            Try
+            rsEnc = New ADODB.Recordset
+            While Not rs.EOF
                 Dim idDet As Long = CLng(rs.Fields("NoDet").Value)
                 Dim sqlBase As String = "WHERE SucId = '" & sucId & "' and NoDet = " & idDet & " AND Fecha = CONVERT(datetime,'" & Format(New Date(rs.Fields("ANIO").Value, rs.Fields("MES").Value, rs.Fields("DIA").Value), "yyyy-MM-dd") & "',102) "
                 oSQL = "DELETE FROM tbl_IngresoVntDet " & sqlBase & " AND (DAplicContab is NULL or DAplicContab = 0)"
                 cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
-                rsEnc.Open("SELECT * FROM tbl_IngresoVntDet " & sqlBase & " AND (DAplicContab is NULL or DAplicContab = 0)", cnn, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                rsEnc.Open("SELECT * FROM tbl_IngresoVntDet " & sqlBase, cnn, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                 If rsEnc.EOF Then
                     rsEnc.AddNew()
                     CopiarRecordset(rs, rsEnc)
@@ -224,6 +230,7 @@ Partial Public Class ServicioWebEllevex
                         rsCobDet.Update()
                         rsDetalle.MoveNext()
                     End While
+                    rsCobDet.Close()
 
                     t = rsDetalle2
                     t.Filter = String.Format("SucId = '{0}' and NoDet = {1} and DIA = {2} AND MES = {3} AND ANIO = {4}", sucId, rs.Fields("NoDet").Value, rs.Fields("DIA").Value, rs.Fields("MES").Value, rs.Fields("ANIO").Value)
@@ -236,21 +243,22 @@ Partial Public Class ServicioWebEllevex
                         rsF.Update()
                         rsDetalle2.MoveNext()
                     End While
+                    rsF.Close()
 
                 End If
                 rsEnc.Close()
-                cnn.CommitTrans()
+                rs.MoveNext()
+            End While
+            cnn.CommitTrans()
+            transCommited = False
+        Catch ex As Exception
+            If (transCommited) Then
+                cnn.RollbackTrans()
                 transCommited = False
-            Catch ex As Exception
-                If (transCommited) Then
-                    cnn.RollbackTrans()
-                    transCommited = False
-                End If
-                cnn.Close()
-                Throw ex
-            End Try
-            rs.MoveNext()
-        End While
+            End If
+            cnn.Close()
+            Throw ex
+        End Try
         rs.Close()
         cnn.Close()
 

@@ -8,12 +8,12 @@ Public Class EllevexTests
 
     <Fact>
     Public Sub Enviar_Ingresos_Entradas_GrabaCadaDiaConSuDetalleYFolios()
-        Sql("INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, ACT, DAplicContab) VALUES ('" & Suc & "', '2026-03-06 00:00:00', 9, '1', 0), ('" & Suc & "', '2026-03-05 00:00:00', 8, '1', 1);" &
+        Sql("INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, ACT, DAplicContab) VALUES ('" & Suc & "', '2026-03-06 00:00:00', 9, '1', 0), ('" & Suc & "', '2026-03-05 00:00:00', 8, '1', 1), ('" & Suc & "', '2026-03-06 00:00:00', 2, '1', 1);" &
             "INSERT INTO tbl_IngOrigen VALUES ('" & Suc & "', '2026-03-06 00:00:00', 9, 1), ('" & Suc & "', '2026-03-05 00:00:00', 8, 2)")
-        Ellevex().Enviar_Ingresos_Entradas(Datos(Ingreso, {Suc, 1L, Dia5, 5, 3, 2026, "0", "A", "10", "12", 0, 100.0}, {Suc, 1L, Dia6, 6, 3, 2026, "0", "A", "13", "", 0, 50.0}),
+        Ellevex().Enviar_Ingresos_Entradas(Datos(Ingreso, {Suc, 1L, Dia5, 5, 3, 2026, "0", "A", "10", "12", 0, 100.0}, {Suc, 1L, Dia6, 6, 3, 2026, "0", "A", "13", "", 0, 50.0}, {Suc, 2L, Dia6, 6, 3, 2026, "0", "A", "", "", 0, 70.0}),
                                            Datos(Detalle, {Suc, 1L, Dia5, 5, 3, 2026, 60.0}, {Suc, 1L, Dia5, 5, 3, 2026, 40.0}, {Suc, 1L, Dia6, 6, 3, 2026, 50.0}),
                                            Datos(Detalle, {Suc, 1L, Dia5, 5, 3, 2026, 100.0}, {Suc, 1L, Dia6, 6, 3, 2026, 50.0}))
-        Assert.Equal("1 2026-03-05 00:00:00 1 100.0,1 2026-03-06 00:00:00 1 50.0,8 2026-03-05 00:00:00 1 ", Valores("NoDet || ' ' || Fecha || ' ' || ACT || ' ' || IFNULL(Importe, '')", "tbl_IngresoVntDet"))
+        Assert.Equal("1 2026-03-05 00:00:00 1 100.0,1 2026-03-06 00:00:00 1 50.0,2 2026-03-06 00:00:00 1 ,8 2026-03-05 00:00:00 1 ", Valores("NoDet || ' ' || Fecha || ' ' || ACT || ' ' || IFNULL(Importe, '')", "tbl_IngresoVntDet"))
         Assert.Equal("1 2026-03-05 00:00:00 40.0,1 2026-03-05 00:00:00 60.0,1 2026-03-06 00:00:00 50.0,8 2026-03-05 00:00:00 2.0", Valores("NoDet || ' ' || Fecha || ' ' || Importe", "tbl_IngOrigen"))
         Assert.Equal("1 2026-03-05 00:00:00 100.0,1 2026-03-06 00:00:00 50.0", Valores("NoDet || ' ' || Fecha || ' ' || Importe", "tbl_IngFormaPago"))
         Assert.Equal("A 10 2026-03-05 00:00:00,A 11 2026-03-05 00:00:00,A 12 2026-03-05 00:00:00,A 13 2026-03-06 00:00:00", Valores("SERIE || ' ' || FOLIO || ' ' || FECHA", "TBL_INGRESOSERIE"))
@@ -22,13 +22,26 @@ Public Class EllevexTests
     <Fact>
     Public Sub Enviar_Cobranza_GrabaElCobroConSuDetalle()
         Sql("INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, ACT, DOCCOBRANZA) VALUES ('" & Suc & "', '2026-03-05 00:00:00', 9, '1', 1);" &
+            "INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, ACT, DOCCOBRANZA, DAplicContab, Importe) VALUES ('" & Suc & "', '2026-03-05 00:00:00', 2, '1', 1, 1, 5);" &
             "INSERT INTO tbl_CobranzaDet VALUES ('" & Suc & "', '2026-03-05 00:00:00', 9, 1)")
-        Ellevex().Enviar_Cobranza(Datos(Ingreso, {Suc, 1L, Dia5, 5, 3, 2026, "0", "A", "", "", 1, 70.0}),
+        Ellevex().Enviar_Cobranza(Datos(Ingreso, {Suc, 1L, Dia5, 5, 3, 2026, "0", "A", "", "", 1, 70.0}, {Suc, 2L, Dia5, 5, 3, 2026, "0", "A", "", "", 1, 80.0}),
                                   Datos("SucId,NoDoc,FECHA,DIA,MES,ANIO,Importe", {Suc, 1L, Dia5, 5, 3, 2026, 30.0}, {Suc, 1L, Dia5, 5, 3, 2026, 40.0}),
                                   Datos(Detalle, {Suc, 1L, Dia5, 5, 3, 2026, 70.0}))
-        Assert.Equal("1 1 70.0", Valores("NoDet || ' ' || DOCCOBRANZA || ' ' || Importe", "tbl_IngresoVntDet"))
+        Assert.Equal("1 1 70.0,2 1 5.0", Valores("NoDet || ' ' || DOCCOBRANZA || ' ' || Importe", "tbl_IngresoVntDet"))
         Assert.Equal("1 30.0,1 40.0", Valores("NoDoc || ' ' || Importe", "tbl_CobranzaDet"))
         Assert.Equal("1 70.0", Valores("NoDet || ' ' || Importe", "tbl_IngFormaPago"))
+    End Sub
+
+    <Fact>
+    Public Sub UnFalloAlSubirIngresosOCobranza_DejaLosDiasComoEstaban()
+        Sql("INSERT INTO tbl_IngresoVntDet (SucId, Fecha, NoDet, ACT, DOCCOBRANZA) VALUES ('" & Suc & "', '2026-03-05 00:00:00', 7, '1', 0), ('" & Suc & "', '2026-03-05 00:00:00', 8, '1', 1);" &
+            "INSERT INTO tbl_IngOrigen VALUES ('" & Suc & "', '2026-03-05 00:00:00', 7, 1); INSERT INTO tbl_CobranzaDet VALUES ('" & Suc & "', '2026-03-05 00:00:00', 8, 2)")
+        Dim pagos = Datos(Detalle & ",NoExiste", {Suc, 1L, Dia5, 5, 3, 2026, 70.0, "x"})
+        Assert.ThrowsAny(Of Exception)(Sub() Ellevex().Enviar_Ingresos_Entradas(Datos(Ingreso, {Suc, 1L, Dia5, 5, 3, 2026, "0", "A", "", "", 0, 70.0}), Datos(Detalle, {Suc, 1L, Dia5, 5, 3, 2026, 70.0}), pagos))
+        Assert.ThrowsAny(Of Exception)(Sub() Ellevex().Enviar_Cobranza(Datos(Ingreso, {Suc, 1L, Dia5, 5, 3, 2026, "0", "A", "", "", 1, 70.0}), Datos("SucId,NoDoc,FECHA,DIA,MES,ANIO,Importe", {Suc, 1L, Dia5, 5, 3, 2026, 70.0}), pagos))
+        Assert.Equal("7,8", Valores("NoDet", "tbl_IngresoVntDet"))
+        Assert.Equal("7 1.0", Valores("NoDet || ' ' || Importe", "tbl_IngOrigen"))
+        Assert.Equal("8 2.0", Valores("NoDoc || ' ' || Importe", "tbl_CobranzaDet"))
     End Sub
 
     <Fact>
