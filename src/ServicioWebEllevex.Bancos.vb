@@ -9,8 +9,6 @@ Partial Public Class ServicioWebEllevex
 
 #Region "Informacion de Bancos"
 
-#Region "Nivel1"
-
 #Region "Enviar Cheques y Transferencias"
 
     <WebMethod()> _
@@ -222,10 +220,6 @@ Partial Public Class ServicioWebEllevex
 
 #End Region
 
-#End Region
-
-#Region "Nivel2"
-
 #Region "Enviar Estados de Cuenta Bancarios"
 
     <WebMethod()> _
@@ -349,10 +343,6 @@ Partial Public Class ServicioWebEllevex
     End Function
 
 #End Region
-
-#End Region
-
-#Region "Nivel3"
 
 #Region "Enviar Traspasos Entre Bancos "
 
@@ -515,8 +505,6 @@ Partial Public Class ServicioWebEllevex
         End Try
 
     End Function
-
-#End Region
 
 #End Region
 
