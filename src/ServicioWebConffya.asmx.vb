@@ -242,11 +242,11 @@ Partial Public Class ServicioWebConffya
 
                 Try
 
-                    cnEmpresa.Execute("DELETE FROM tbl_CompGastosArch WHERE SucId = '" & sucId & "' and NumDoc = '" & Replace(rc.Fields("NumDoc").Value & "", "'", "''") & "'", , 1)
+                    cnEmpresa.Execute("DELETE FROM tbl_CompGastosArch WHERE SucId = '" & sucId & "' and NumDoc = '" & Replace(rc.Fields("NumDoc").Value & "", "'", "''") & "'", , CommandTypeEnum.adCmdText)
 
                     rcDestino.Filter = "SucId = '" & sucId & "' and NumDoc = '" & Replace(rc.Fields("NumDoc").Value & "", "'", "''") & "'"
                     Dim rcDest As New ADODB.Recordset
-                    rcDest.Open("SELECT * FROM tbl_CompGastosArch WHERE SucId = '" & sucId & "' and NumDoc = '" & Replace(rc.Fields("NumDoc").Value & "", "'", "''") & "'", cnEmpresa, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, 1)
+                    rcDest.Open("SELECT * FROM tbl_CompGastosArch WHERE SucId = '" & sucId & "' and NumDoc = '" & Replace(rc.Fields("NumDoc").Value & "", "'", "''") & "'", cnEmpresa, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
 
                     Do While Not rcDestino.EOF
@@ -320,11 +320,11 @@ Partial Public Class ServicioWebConffya
 
                 Try
 
-                    cnEmpresa.Execute("DELETE FROM tbl_DocTerDetArch WHERE SucId = '" & sucId & "' and NumDoc = " & rc.Fields("NumDoc").Value, , 1)
+                    cnEmpresa.Execute("DELETE FROM tbl_DocTerDetArch WHERE SucId = '" & sucId & "' and NumDoc = " & rc.Fields("NumDoc").Value, , CommandTypeEnum.adCmdText)
 
                     rcDestino.Filter = "SucId = '" & sucId & "' and NumDoc = " & rc.Fields("NumDoc").Value
                     Dim rcDest As New ADODB.Recordset
-                    rcDest.Open("SELECT * FROM tbl_DocTerDetArch WHERE SucId = '" & sucId & "' and NumDoc = " & rc.Fields("NumDoc").Value, cnEmpresa, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, 1)
+                    rcDest.Open("SELECT * FROM tbl_DocTerDetArch WHERE SucId = '" & sucId & "' and NumDoc = " & rc.Fields("NumDoc").Value, cnEmpresa, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
 
                     Do While Not rcDestino.EOF

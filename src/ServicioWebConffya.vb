@@ -257,7 +257,7 @@ Partial Public Class ServicioWebConffya
 
             Do While rs.EOF = False
                 Consulta = "SELECT * FROM TBL_ARCHIVOSCFD WHERE SUCID = '" & sucId & "' AND NOMBRE ='" & Replace(Convert.ToString(rs.Fields("NOMBRE").Value), "'", "''") & "' "
-                rcE.Open(Consulta, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, -1)
+                rcE.Open(Consulta, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdUnspecified)
                 rsE = rcE.EOF
                 CopiarRecordsetEsp(rs, rcE, rsE)
                 rcE.Update()

@@ -58,11 +58,11 @@ Partial Public Class ServicioWebEllevex
 
             Dim rsDT As New Recordset
 
-            ' Cursor type 3 (static) is what makes RecordCount return the real row count. A
-            ' forward-only cursor would report -1. Lock type 1 is read-only.
+            ' A static cursor is what makes RecordCount return the real row count. A
+            ' forward-only cursor would report -1.
             rsDT.Open("SELECT DAY(PolFecha) AS DIAPOL, MONTH(PolFecha) AS MESPOL, YEAR(PolFecha) AS ANIOPOL, SucId, NumDoc, PolFecha, PolTipo, PolNum, CueNumProv, DAplicContab, DCancel " & _
                       "FROM tbl_DocTerc " & _
-                      "WHERE SucId = '" & Texto_Sql(sucId) & "' ", conEmpresa, 3, 1)
+                      "WHERE SucId = '" & Texto_Sql(sucId) & "' ", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockReadOnly)
 
             ' An empty result returns Nothing rather than an empty array, so callers must handle
             ' Nothing.
@@ -136,10 +136,10 @@ Partial Public Class ServicioWebEllevex
                 ' Only unposted rows (DAplicContab null or 0) are removed. A posted document
                 ' survives this delete and is found by the SELECT below.
                 conEmpresa.Execute("DELETE FROM tbl_CompGastos " & _
-                                    "WHERE (DAplicContab is NULL or DAplicContab = 0) and SucId = '" & Texto_Sql(sucId) & "' and NumDoc = '" & Texto_Sql(rsCGG.Fields("NumDoc").Value) & "'", , 1)
+                                    "WHERE (DAplicContab is NULL or DAplicContab = 0) and SucId = '" & Texto_Sql(sucId) & "' and NumDoc = '" & Texto_Sql(rsCGG.Fields("NumDoc").Value) & "'", , CommandTypeEnum.adCmdText)
 
                 rs.Open("SELECT * FROM tbl_CompGastos " & _
-                         "WHERE SucId = '" & Texto_Sql(sucId) & "' and NumDoc = '" & Texto_Sql(rsCGG.Fields("NumDoc").Value) & "'", conEmpresa, 3, 3)
+                         "WHERE SucId = '" & Texto_Sql(sucId) & "' and NumDoc = '" & Texto_Sql(rsCGG.Fields("NumDoc").Value) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic)
 
                 ' If a row is still present, it is a posted document. Its header and details are
                 ' left unchanged and the incoming copy is skipped.
@@ -159,14 +159,13 @@ Partial Public Class ServicioWebEllevex
                     ' Existing detail lines are deleted before the incoming ones are inserted, so
                     ' a resend replaces them instead of duplicating them.
                     conEmpresa.Execute("DELETE FROM tbl_CompGastosDet " &
-                                       "WHERE SucId = '" & Texto_Sql(sucId) & "' and NumDoc = '" & Texto_Sql(rsCGG.Fields("NumDoc").Value) & "'", , 1)
+                                       "WHERE SucId = '" & Texto_Sql(sucId) & "' and NumDoc = '" & Texto_Sql(rsCGG.Fields("NumDoc").Value) & "'", , CommandTypeEnum.adCmdText)
 
                     rsDet = New Recordset
 
-                    ' Lock type 3 (optimistic) allows AddNew/Update. Option 1 runs the text as a
-                    ' SQL command.
+                    ' An optimistic lock allows AddNew/Update.
                     rsDet.Open("SELECT * FROM tbl_CompGastosDet " &
-                              "WHERE SucId = '" & Texto_Sql(sucId) & "' and NumDoc = '" & Texto_Sql(rsCGG.Fields("NumDoc").Value) & "'", conEmpresa, 3, 3, 1)
+                              "WHERE SucId = '" & Texto_Sql(sucId) & "' and NumDoc = '" & Texto_Sql(rsCGG.Fields("NumDoc").Value) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
                     While Not rsCGD.EOF
 
@@ -238,7 +237,7 @@ Partial Public Class ServicioWebEllevex
         Try
 
             Dim rs As New Recordset
-            rs.Open("SELECT DAY(PolFecha) AS DIAPOL, MONTH(PolFecha) AS MESPOL, YEAR(PolFecha) AS ANIOPOL, SucId, NumDoc, PolFecha, PolTipo, PolNum, DAplicContab, DCancel FROM tbl_CompGastos WHERE SucId = '" & Texto_Sql(sucId) & "'", conEmpresa, 3, 1)
+            rs.Open("SELECT DAY(PolFecha) AS DIAPOL, MONTH(PolFecha) AS MESPOL, YEAR(PolFecha) AS ANIOPOL, SucId, NumDoc, PolFecha, PolTipo, PolNum, DAplicContab, DCancel FROM tbl_CompGastos WHERE SucId = '" & Texto_Sql(sucId) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockReadOnly)
 
             If rs.RecordCount = 0 Then
 
@@ -300,9 +299,9 @@ Partial Public Class ServicioWebEllevex
 
                 ' NumDoc goes through Numero_Sql, so it is compared as a number whenever the value
                 ' is numeric.
-                conEmpresa.Execute("DELETE FROM  tbl_AumDis WHERE (DAplicContab is NULL or DAplicContab = 0) and SucId = '" + Texto_Sql(sucId) + "' and NumDoc = " & Numero_Sql(rsAyD.Fields("NumDoc").Value), , 1)
+                conEmpresa.Execute("DELETE FROM  tbl_AumDis WHERE (DAplicContab is NULL or DAplicContab = 0) and SucId = '" + Texto_Sql(sucId) + "' and NumDoc = " & Numero_Sql(rsAyD.Fields("NumDoc").Value), , CommandTypeEnum.adCmdText)
 
-                rs.Open("SELECT * FROM tbl_AumDis WHERE SucId = '" + Texto_Sql(sucId) + "' and NumDoc = " & Numero_Sql(rsAyD.Fields("NumDoc").Value), conEmpresa, 3, 3)
+                rs.Open("SELECT * FROM tbl_AumDis WHERE SucId = '" + Texto_Sql(sucId) + "' and NumDoc = " & Numero_Sql(rsAyD.Fields("NumDoc").Value), conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic)
 
                 ' A posted increase or decrease survives the delete above and is not overwritten.
                 If rs.EOF Then
@@ -318,12 +317,12 @@ Partial Public Class ServicioWebEllevex
                     rsAyDD.Filter = "SucId = '" & Texto_Sql(sucId) & "' and NumDoc = " & Numero_Sql(rsAyD.Fields("NumDoc").Value)
 
                     conEmpresa.Execute("DELETE FROM tbl_AumDisDet " & _
-                                       "WHERE SucId = '" & Texto_Sql(sucId) & "' and NumDoc = " & Numero_Sql(rsAyD.Fields("NumDoc").Value), , 1)
+                                       "WHERE SucId = '" & Texto_Sql(sucId) & "' and NumDoc = " & Numero_Sql(rsAyD.Fields("NumDoc").Value), , CommandTypeEnum.adCmdText)
 
                     rsDet = New Recordset
 
                     rsDet.Open("SELECT * FROM tbl_AumDisDet " & _
-                              "WHERE SucId = '" & Texto_Sql(sucId) & "' and NumDoc = " & Numero_Sql(rsAyD.Fields("NumDoc").Value), conEmpresa, 3, 3, 1)
+                              "WHERE SucId = '" & Texto_Sql(sucId) & "' and NumDoc = " & Numero_Sql(rsAyD.Fields("NumDoc").Value), conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
                     While Not rsAyDD.EOF
 
@@ -392,7 +391,7 @@ Partial Public Class ServicioWebEllevex
             Dim rsAyD As New Recordset
             rsAyD.Open("SELECT DAY(PolFecha) AS DIAPOL, MONTH(PolFecha) AS MESPOL, YEAR(PolFecha) AS ANIOPOL, SucId, NumDoc, PolFecha, PolTipo, PolNum, CueNumProv, DAplicContab, DCancel " & _
                          "FROM tbl_AumDis " & _
-                         "WHERE SucId = '" & Texto_Sql(sucId) & "' ", conEmpresa, 3, 1)
+                         "WHERE SucId = '" & Texto_Sql(sucId) & "' ", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockReadOnly)
 
             If rsAyD.RecordCount = 0 Then
 
@@ -446,12 +445,12 @@ Partial Public Class ServicioWebEllevex
             Try
                 ' This is a full replace. All of the branch's banks and checkbooks are deleted,
                 ' whether or not they are in the upload.
-                conEmpresa.Execute("DELETE FROM tbl_CatBan WHERE  SucId = '" & Texto_Sql(sucId) & "'", , 1)
-                conEmpresa.Execute("DELETE FROM tbl_CatCheq WHERE  SucId = '" & Texto_Sql(sucId) & "'", , 1)
+                conEmpresa.Execute("DELETE FROM tbl_CatBan WHERE  SucId = '" & Texto_Sql(sucId) & "'", , CommandTypeEnum.adCmdText)
+                conEmpresa.Execute("DELETE FROM tbl_CatCheq WHERE  SucId = '" & Texto_Sql(sucId) & "'", , CommandTypeEnum.adCmdText)
 
                 Dim rsDet As New Recordset
 
-                rsDet.Open("SELECT * FROM tbl_CatBan WHERE SucId = '" & Texto_Sql(sucId) & "'", conEmpresa, 3, 3, 1)
+                rsDet.Open("SELECT * FROM tbl_CatBan WHERE SucId = '" & Texto_Sql(sucId) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
                 While Not rsBC.EOF
                     rsDet.AddNew()
                     CopiarRecordset(rsBC, rsDet)
@@ -468,7 +467,7 @@ Partial Public Class ServicioWebEllevex
 
                 ' The same recordset object is reopened on the checkbook table after being closed
                 ' above.
-                rsDet.Open("SELECT * FROM tbl_CatCheq WHERE SucId = '" & Texto_Sql(sucId) & "'", conEmpresa, 3, 3, 1)
+                rsDet.Open("SELECT * FROM tbl_CatCheq WHERE SucId = '" & Texto_Sql(sucId) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
                 While Not rsBCD.EOF
                     rsDet.AddNew()
                     CopiarRecordset(rsBCD, rsDet)
@@ -519,7 +518,7 @@ Partial Public Class ServicioWebEllevex
             Dim rs As New Recordset
             ' The inner join returns only checkbooks whose ChqBanId matches a bank of the same branch
             ' in tbl_catban, and takes cvesat from that bank.
-            rs.Open("SELECT tbl_CatCheq.SucId, ChqBanId, ChqBanNoCue, ChqCueNumero,tbl_catban.cvesat FROM tbl_CatCheq inner join tbl_catban on tbl_CatCheq.ChqBanId = tbl_catban.BANID and tbl_CatCheq.SucId = tbl_catban.SucId WHERE tbl_CatCheq.SucId = '" & Texto_Sql(sucId) & "' ", conEmpresa, 3, 1)
+            rs.Open("SELECT tbl_CatCheq.SucId, ChqBanId, ChqBanNoCue, ChqCueNumero,tbl_catban.cvesat FROM tbl_CatCheq inner join tbl_catban on tbl_CatCheq.ChqBanId = tbl_catban.BANID and tbl_CatCheq.SucId = tbl_catban.SucId WHERE tbl_CatCheq.SucId = '" & Texto_Sql(sucId) & "' ", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockReadOnly)
 
             If rs.RecordCount = 0 Then
 
@@ -587,11 +586,11 @@ Partial Public Class ServicioWebEllevex
                 ' these same five fields.
                 conEmpresa.Execute("DELETE FROM tbl_Cheque " &
                                    "WHERE (DAplicContab is NULL or DAplicContab = 0) and SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCGG.Fields("TipoEgreso").Value) & "'" &
-                                   " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", , 1)
+                                   " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", , CommandTypeEnum.adCmdText)
 
                 rs.Open("SELECT * FROM tbl_Cheque " &
                         "WHERE SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCGG.Fields("TipoEgreso").Value) & "'" &
-                        " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", conEmpresa, 3, 3)
+                        " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic)
 
                 ' A posted cheque or transfer survives the delete and is left as it is.
                 If rs.EOF Then
@@ -609,13 +608,13 @@ Partial Public Class ServicioWebEllevex
 
                     conEmpresa.Execute("DELETE FROM tbl_ChequeDet " &
                                        "WHERE SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCGG.Fields("TipoEgreso").Value) & "'" &
-                                       " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", , 1)
+                                       " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", , CommandTypeEnum.adCmdText)
 
                     rsDet = New Recordset
 
                     rsDet.Open("SELECT * FROM tbl_ChequeDet " &
                                "WHERE SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCGG.Fields("TipoEgreso").Value) & "'" &
-                               " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", conEmpresa, 3, 3, 1)
+                               " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
                     While Not rsCGD.EOF
 
