@@ -17,7 +17,6 @@ Partial Public Class ServicioWebEllevex
 
         Dim rs As ADODB.Recordset
         Dim rs2 As ADODB.Recordset
-        Dim selectHechos As String
         Dim ChqBanId As String
         Dim ChqBanNoCue As String
         Dim NoCheque As String
@@ -36,7 +35,6 @@ Partial Public Class ServicioWebEllevex
         End If
 
         rs2 = rs.Clone(ADODB.LockTypeEnum.adLockUnspecified)
-        Cn = New ADODB.Connection
         Cn = Abrir_Conexion_Empresa()
 
         ChqBanId = ""
@@ -158,7 +156,6 @@ Partial Public Class ServicioWebEllevex
         End If
         rs_TempD = RsSerializable.DeserializarRs(datosDetalle)
 
-        Cn = New ADODB.Connection
         Cn = Abrir_Conexion_Empresa()
         rs_Temp = New ADODB.Recordset
 
@@ -243,7 +240,6 @@ Partial Public Class ServicioWebEllevex
         End If
         rs_TempD = RsSerializable.DeserializarRs(datosDetalle)
 
-        Cn = New ADODB.Connection
         Cn = Abrir_Conexion_Empresa()
         rs_Temp = New ADODB.Recordset
 
@@ -352,7 +348,6 @@ Partial Public Class ServicioWebEllevex
 
         Dim rs As ADODB.Recordset
         Dim rs_Temp As ADODB.Recordset
-        Dim rs_TempD As ADODB.Recordset
         Dim Cn As ADODB.Connection
 
         Validar_Entrada_Sucursal()
@@ -365,7 +360,6 @@ Partial Public Class ServicioWebEllevex
             Exit Function
         End If
 
-        Cn = New ADODB.Connection
         Cn = Abrir_Conexion_Empresa()
         rs_Temp = New ADODB.Recordset
 
@@ -416,7 +410,6 @@ Partial Public Class ServicioWebEllevex
     Public Function Enviar_DocumentosXMLCFDI(ByVal datos As Byte()) As Long
 
         Dim _rs As ADODB.Recordset
-        Dim _rsTemp As ADODB.Recordset
         Dim _cn As ADODB.Connection
 
         Dim _sql As String
@@ -431,7 +424,6 @@ Partial Public Class ServicioWebEllevex
             Exit Function
         End If
 
-        _cn = New ADODB.Connection
         _cn = Abrir_Conexion_Empresa()
 
         Try

@@ -37,7 +37,7 @@ Partial Public Class ServicioWebEllevex
 
             '  valida si ya se aplicó el día completo
             Dim rsVentas As New Recordset
-            rsVentas.Open(Comando_Sucursal(cn, "SELECT TOP 1 * FROM tbl_IngresoVntDet " & sqlsel & " AND (DAplicContab = 1 or DAplicContab = -1)"), Reflection.Missing.Value, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
+            rsVentas.Open(Comando_Sucursal(cn, "SELECT TOP 1 * FROM tbl_IngresoVntDet " & sqlsel & " AND (DAplicContab = 1 or DAplicContab = -1)"), , CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
             ' EOF here means no detail row for the day is marked applied (DAplicContab 1 or -1),
             ' so bAplico True is what allows the day to be rewritten; a day already posted is
             ' skipped untouched.
@@ -59,7 +59,7 @@ Partial Public Class ServicioWebEllevex
                     Dim rsDestino As New Recordset
                     ' A static, optimistic cursor is needed for AddNew and Update; the
                     ' forward-only read-only check above only looks at EOF.
-                    rsDestino.Open(Comando_Sucursal(cn, "SELECT * FROM tbl_IngAplicacion " & sqlsel), Reflection.Missing.Value, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdUnspecified)
+                    rsDestino.Open(Comando_Sucursal(cn, "SELECT * FROM tbl_IngAplicacion " & sqlsel), , CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdUnspecified)
 
                     ' Within the same transaction this should be empty after the delete; rows are
                     ' only added when the day holds nothing.
@@ -71,11 +71,11 @@ Partial Public Class ServicioWebEllevex
 
                         Do Until rsD.EOF
 
-                            rsDestino.AddNew(Reflection.Missing.Value, Reflection.Missing.Value)
+                            rsDestino.AddNew()
 
                             CopiarRecordset(rsD, rsDestino)
 
-                            rsDestino.Update(Reflection.Missing.Value, Reflection.Missing.Value)
+                            rsDestino.Update()
 
                             rsD.MoveNext()
 
@@ -143,7 +143,7 @@ Partial Public Class ServicioWebEllevex
             Dim rsVentas As New Recordset
             ' Expenses are gated on the sales detail table, not on tbl_Gasto, so a day counts as
             ' posted for expenses once its sales detail is applied.
-            rsVentas.Open(Comando_Sucursal(cn, "SELECT TOP 1 * FROM tbl_IngresoVntDet " & sqlsel & " AND (DAplicContab = 1 or DAplicContab = -1)"), Reflection.Missing.Value, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
+            rsVentas.Open(Comando_Sucursal(cn, "SELECT TOP 1 * FROM tbl_IngresoVntDet " & sqlsel & " AND (DAplicContab = 1 or DAplicContab = -1)"), , CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
             Dim bAplico As Boolean = rsVentas.EOF
             rsVentas.Close()
 
@@ -156,7 +156,7 @@ Partial Public Class ServicioWebEllevex
                     Ejecutar_Sucursal(cn, "DELETE FROM tbl_Gasto " & sqlsel)
 
                     Dim rsDestino As New Recordset
-                    rsDestino.Open(Comando_Sucursal(cn, "SELECT * FROM tbl_Gasto " & sqlsel), Reflection.Missing.Value, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdUnspecified)
+                    rsDestino.Open(Comando_Sucursal(cn, "SELECT * FROM tbl_Gasto " & sqlsel), , CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdUnspecified)
 
 
                     If rsDestino.EOF Then
@@ -165,11 +165,11 @@ Partial Public Class ServicioWebEllevex
 
                         Do Until rsD.EOF
 
-                            rsDestino.AddNew(Reflection.Missing.Value, Reflection.Missing.Value)
+                            rsDestino.AddNew()
 
                             CopiarRecordset(rsD, rsDestino)
 
-                            rsDestino.Update(Reflection.Missing.Value, Reflection.Missing.Value)
+                            rsDestino.Update()
 
                             rsD.MoveNext()
 
@@ -234,7 +234,7 @@ Partial Public Class ServicioWebEllevex
             Dim rsVentas As New Recordset
             ' Withdrawals use the same sales-detail gate, so all three uploads skip exactly the
             ' same days.
-            rsVentas.Open(Comando_Sucursal(cn, "SELECT TOP 1 * FROM tbl_IngresoVntDet " & sqlsel & " AND (DAplicContab = 1 or DAplicContab = -1)"), Reflection.Missing.Value, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
+            rsVentas.Open(Comando_Sucursal(cn, "SELECT TOP 1 * FROM tbl_IngresoVntDet " & sqlsel & " AND (DAplicContab = 1 or DAplicContab = -1)"), , CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
             Dim bAplico As Boolean = rsVentas.EOF
             rsVentas.Close()
 
@@ -247,7 +247,7 @@ Partial Public Class ServicioWebEllevex
                     Ejecutar_Sucursal(cn, "DELETE FROM tbl_Retiro " & sqlsel)
 
                     Dim rsDestino As New Recordset
-                    rsDestino.Open(Comando_Sucursal(cn, "SELECT * FROM tbl_Retiro " & sqlsel), Reflection.Missing.Value, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdUnspecified)
+                    rsDestino.Open(Comando_Sucursal(cn, "SELECT * FROM tbl_Retiro " & sqlsel), , CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdUnspecified)
 
                     If rsDestino.EOF Then
 
@@ -255,7 +255,7 @@ Partial Public Class ServicioWebEllevex
 
                         Do Until rsD.EOF
 
-                            rsDestino.AddNew(Reflection.Missing.Value, Reflection.Missing.Value)
+                            rsDestino.AddNew()
 
                             CopiarRecordset(rsD, rsDestino)
 
@@ -264,7 +264,7 @@ Partial Public Class ServicioWebEllevex
                             ' CopiarRecordset copies.
                             rsDestino.Fields("CueNumero").Value = rsD.Fields("CueNumero").Value
 
-                            rsDestino.Update(Reflection.Missing.Value, Reflection.Missing.Value)
+                            rsDestino.Update()
 
                             rsD.MoveNext()
 
@@ -311,7 +311,7 @@ Partial Public Class ServicioWebEllevex
             Dim rs As New Recordset
             ' This is the only download filtered by branch; the catalog downloads below return
             ' whole tables to every branch.
-            rs.Open(Comando_Sucursal(cn, "SELECT DISTINCT DAY(PolFecha) AS DIAPOL, MONTH(PolFecha) AS MESPOL, YEAR(PolFecha) AS ANIOPOL, DAY(Fecha) AS DIA, MONTH(Fecha) AS MES, YEAR(Fecha) AS ANIO, SucId, Fecha, PolTipo, PolNum, PolFecha, DAplicContab FROM tbl_IngresoVntDet WHERE SucId = ? "), Reflection.Missing.Value, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
+            rs.Open(Comando_Sucursal(cn, "SELECT DISTINCT DAY(PolFecha) AS DIAPOL, MONTH(PolFecha) AS MESPOL, YEAR(PolFecha) AS ANIOPOL, DAY(Fecha) AS DIA, MONTH(Fecha) AS MES, YEAR(Fecha) AS ANIO, SucId, Fecha, PolTipo, PolNum, PolFecha, DAplicContab FROM tbl_IngresoVntDet WHERE SucId = ? "), , CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
 
             ' RecordCount is reliable only because the cursor is static; a forward-only cursor
             ' reports -1.
@@ -521,12 +521,11 @@ Partial Public Class ServicioWebEllevex
     End Function
 
     ''' <summary>
-    ''' The affected-row count is collected but never read; callers only rely on the statement
+    ''' The affected-row count is not asked for; callers only rely on the statement
     ''' either running or throwing.
     ''' </summary>
     Private Sub Ejecutar_Sucursal(cn As Connection, sql As String)
-        Dim afectados As Object = Nothing
-        Comando_Sucursal(cn, sql).Execute(afectados, Reflection.Missing.Value, CommandTypeEnum.adCmdText)
+        Comando_Sucursal(cn, sql).Execute(, , CommandTypeEnum.adCmdText)
     End Sub
 
 End Class

@@ -15,13 +15,11 @@ Partial Public Class ServicioWebEllevex
         ' fails midway, the rows already written stay saved.
         Validar_Entrada_Sucursal()
         Dim cn As ADODB.Connection
-        cn = Nothing
         If datos Is Nothing Then Exit Function
         Dim rs As ADODB.Recordset
         Dim updRs As ADODB.Recordset
         rs = RsSerializable.DeserializarRs(datos)
         If rs Is Nothing Then Exit Function
-        cn = New ADODB.Connection
         cn = Abrir_Conexion_Empresa()
         Try
             updRs = New ADODB.Recordset
@@ -90,7 +88,6 @@ Partial Public Class ServicioWebEllevex
     Public Function Recibir_Terceros() As Byte()
         Validar_Entrada_Sucursal()
         Dim cn As ADODB.Connection
-        cn = New ADODB.Connection
         cn = Abrir_Conexion_Empresa()
         Try
             Dim rs As New ADODB.Recordset
@@ -122,7 +119,6 @@ Partial Public Class ServicioWebEllevex
     Public Function Enviar_Nomina(ByVal datos() As Byte, ByVal datosDetalle() As Byte) As Long
         Validar_Entrada_Sucursal()
         Dim cn As ADODB.Connection
-        cn = Nothing
         If datos Is Nothing Then Exit Function
         Dim rs As ADODB.Recordset
         Dim updRs As ADODB.Recordset
@@ -131,7 +127,6 @@ Partial Public Class ServicioWebEllevex
         rs = RsSerializable.DeserializarRs(datos)
         If rs Is Nothing Then Exit Function
         rsDet = RsSerializable.DeserializarRs(datosDetalle)
-        cn = New ADODB.Connection
         cn = Abrir_Conexion_Empresa()
         updRs = New ADODB.Recordset
         While Not rs.EOF
@@ -192,7 +187,6 @@ Partial Public Class ServicioWebEllevex
     Public Function Recibir_Nomina() As Byte()
         Validar_Entrada_Sucursal()
         Dim cn As ADODB.Connection
-        cn = New ADODB.Connection
         cn = Abrir_Conexion_Empresa()
         Try
             Dim rs As ADODB.Recordset
@@ -223,7 +217,6 @@ Partial Public Class ServicioWebEllevex
     Public Function Recibir_EdoCuenta_Bancarios() As Byte()
         Validar_Entrada_Sucursal()
         Dim cn As ADODB.Connection
-        cn = New ADODB.Connection
         cn = Abrir_Conexion_Empresa()
         Try
             Dim rs As ADODB.Recordset
@@ -459,7 +452,6 @@ Partial Public Class ServicioWebEllevex
         Validar_Entrada_Sucursal()
 
         Dim cn As ADODB.Connection
-        cn = Nothing
 
         If datos Is Nothing Then Exit Function
         Dim rs As ADODB.Recordset
@@ -471,7 +463,6 @@ Partial Public Class ServicioWebEllevex
 
         rsDet = RsSerializable.DeserializarRs(datosDetalle)
 
-        cn = New ADODB.Connection
         cn = Abrir_Conexion_Empresa()
 
         updRs = New ADODB.Recordset

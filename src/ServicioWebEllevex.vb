@@ -66,7 +66,6 @@ Partial Public Class ServicioWebEllevex
                 cnn.Execute(oSQL, , ADODB.CommandTypeEnum.adCmdText)
             Next
             Dim rsEnc As ADODB.Recordset
-            Dim t As ADODB.Recordset
 
             rsEnc = New ADODB.Recordset
 
@@ -81,8 +80,7 @@ Partial Public Class ServicioWebEllevex
                     CopiarRecordset(rs, rsEnc)
                     rsEnc.Update()
 
-                    t = rsDetalle
-                    t.Filter = String.Format("SucId = '{0}' and NoDet = {1} AND DIA = {2} AND MES = {3} AND ANIO = {4}", sucId, rs.Fields("NoDet").Value, rs.Fields("DIA").Value, rs.Fields("MES").Value, rs.Fields("ANIO").Value)
+                    rsDetalle.Filter = String.Format("SucId = '{0}' and NoDet = {1} AND DIA = {2} AND MES = {3} AND ANIO = {4}", sucId, rs.Fields("NoDet").Value, rs.Fields("DIA").Value, rs.Fields("MES").Value, rs.Fields("ANIO").Value)
                     cnn.Execute("DELETE FROM tbl_IngOrigen " & sqlBase, , ADODB.CommandTypeEnum.adCmdText)
                     Dim rsD As New ADODB.Recordset
                     rsD.Open("SELECT * FROM tbl_IngOrigen " & sqlBase, cnn, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
@@ -112,8 +110,7 @@ Partial Public Class ServicioWebEllevex
                         cnn.Execute("INSERT INTO TBL_INGRESOSERIE (SERIE, FOLIO, FECHA) VALUES ('" & serie & "', " & foliod & ",CONVERT(datetime,'" & ff & "', 102))", , ADODB.CommandTypeEnum.adCmdText)
                     End If
 
-                    t = rsDetalle2
-                    t.Filter = String.Format("SucId = '{0}' and NoDet = {1} AND DIA = {2} AND MES = {3} AND ANIO = {4}", sucId, rs.Fields("NoDet").Value, rs.Fields("DIA").Value, rs.Fields("MES").Value, rs.Fields("ANIO").Value)
+                    rsDetalle2.Filter = String.Format("SucId = '{0}' and NoDet = {1} AND DIA = {2} AND MES = {3} AND ANIO = {4}", sucId, rs.Fields("NoDet").Value, rs.Fields("DIA").Value, rs.Fields("MES").Value, rs.Fields("ANIO").Value)
                     cnn.Execute("DELETE FROM tbl_IngFormaPago " & sqlBase, , ADODB.CommandTypeEnum.adCmdText)
                     Dim rsF As New ADODB.Recordset
                     rsF.Open("SELECT * FROM tbl_IngFormaPago " & sqlBase, cnn, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
@@ -219,8 +216,7 @@ Partial Public Class ServicioWebEllevex
                     CopiarRecordset(rs, rsEnc)
                     rsEnc.Update()
 
-                    Dim t As ADODB.Recordset = rsDetalle
-                    t.Filter = String.Format("SucId = '{0}' and NoDoc = {1} and DIA = {2} AND MES = {3} AND ANIO = {4}", sucId, rs.Fields("NoDet").Value, rs.Fields("DIA").Value, rs.Fields("MES").Value, rs.Fields("ANIO").Value)
+                    rsDetalle.Filter = String.Format("SucId = '{0}' and NoDoc = {1} and DIA = {2} AND MES = {3} AND ANIO = {4}", sucId, rs.Fields("NoDet").Value, rs.Fields("DIA").Value, rs.Fields("MES").Value, rs.Fields("ANIO").Value)
                     cnn.Execute("DELETE FROM tbl_CobranzaDet WHERE SucId = '" & sucId & "' and NoDoc = " & idDet & " AND Fecha = CONVERT(datetime,'" & Format(New Date(rs.Fields("ANIO").Value, rs.Fields("MES").Value, rs.Fields("DIA").Value), "yyyy-MM-dd") & "',102) ", , ADODB.CommandTypeEnum.adCmdText)
                     rsCobDet = New ADODB.Recordset
                     rsCobDet.Open("SELECT * FROM tbl_CobranzaDet WHERE SucId = '" & sucId & "' and NoDoc = " & idDet & " AND Fecha = CONVERT(datetime,'" & Format(New Date(rs.Fields("ANIO").Value, rs.Fields("MES").Value, rs.Fields("DIA").Value), "yyyy-MM-dd") & "',102) ", cnn, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
@@ -232,8 +228,7 @@ Partial Public Class ServicioWebEllevex
                     End While
                     rsCobDet.Close()
 
-                    t = rsDetalle2
-                    t.Filter = String.Format("SucId = '{0}' and NoDet = {1} and DIA = {2} AND MES = {3} AND ANIO = {4}", sucId, rs.Fields("NoDet").Value, rs.Fields("DIA").Value, rs.Fields("MES").Value, rs.Fields("ANIO").Value)
+                    rsDetalle2.Filter = String.Format("SucId = '{0}' and NoDet = {1} and DIA = {2} AND MES = {3} AND ANIO = {4}", sucId, rs.Fields("NoDet").Value, rs.Fields("DIA").Value, rs.Fields("MES").Value, rs.Fields("ANIO").Value)
                     cnn.Execute("DELETE FROM tbl_IngFormaPago " & sqlBase, , ADODB.CommandTypeEnum.adCmdText)
                     Dim rsF As New ADODB.Recordset
                     rsF.Open("SELECT * FROM tbl_IngFormaPago " & sqlBase, cnn, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdText)
