@@ -26,24 +26,24 @@ Partial Public Class ServicioWebEllevex
         ' The deletes of the days sent and the rows that replace them are one transaction, so a
         ' failure anywhere leaves those days as they were.
         cnn.BeginTrans()
-        Dim transCommited As Boolean = True
+        Dim enTrans As Boolean = True
         Try
             Dim da As New System.Data.OleDb.OleDbDataAdapter
             Dim dt As New DataTable
             da.Fill(dt, rs.Clone(ADODB.LockTypeEnum.adLockUnspecified))
 
-            Dim oque = From r In dt _
-                       Group By rA = CType(r.Item("FECHA"), DateTime), Mes = CInt(r.Item("MES")), Dia = CInt(r.Item("DIA")), Annio = CInt(r.Item("ANIO")) _
-                            Into xxxx = Group _
-                       Select (New With {rA, Mes, Dia, Annio})
+            Dim dias = From r In dt _
+                       Group By Fecha = CType(r.Item("FECHA"), DateTime), Mes = CInt(r.Item("MES")), Dia = CInt(r.Item("DIA")), Anio = CInt(r.Item("ANIO")) _
+                            Into Group _
+                       Select (New With {Fecha, Mes, Dia, Anio})
 
             Dim oSQL As String = ""
             Dim _where As String = ""
 
-            For Each i In oque
+            For Each i In dias
                 _where = "tbl_IngresoVntDet.SucId = '" & sucId & "'" & _
                     " AND tbl_IngresoVntDet.Fecha = " & _
-                    "CONVERT(datetime, '" & Format(New Date(i.Annio, i.Mes, i.Dia), "yyyy-MM-dd") & "',102)" & _
+                    "CONVERT(datetime, '" & Format(New Date(i.Anio, i.Mes, i.Dia), "yyyy-MM-dd") & "',102)" & _
                     " AND (ISNULL(tbl_IngresoVntDet.DAplicContab,0) = 0)" & _
                     " AND (ISNULL(tbl_IngresoVntDet.DOCCOBRANZA,0) = 0)" & _
                     " AND tbl_IngresoVntDet.ACT = '1' "
@@ -98,16 +98,16 @@ Partial Public Class ServicioWebEllevex
                     Integer.TryParse(rs.Fields("FOLIOF").Value, foliof)
 
                     Dim serie As String = Replace(CStr(rs.Fields("SERIE").Value), "'", "''")
-                    Dim ff As String = Format(New Date(rs.Fields("ANIO").Value, rs.Fields("MES").Value, rs.Fields("DIA").Value), "yyyy-MM-dd")
+                    Dim fecha As String = Format(New Date(rs.Fields("ANIO").Value, rs.Fields("MES").Value, rs.Fields("DIA").Value), "yyyy-MM-dd")
 
                     If foliof > 0 Then
                         For i_folio = foliod To foliof
                             cnn.Execute("DELETE FROM TBL_INGRESOSERIE WHERE SERIE = '" & serie & "' AND FOLIO = " & i_folio, , ADODB.CommandTypeEnum.adCmdText)
-                            cnn.Execute("INSERT INTO TBL_INGRESOSERIE (SERIE, FOLIO, FECHA) VALUES ('" & serie & "', " & i_folio & ",CONVERT(datetime,'" & ff & "', 102))", , ADODB.CommandTypeEnum.adCmdText)
+                            cnn.Execute("INSERT INTO TBL_INGRESOSERIE (SERIE, FOLIO, FECHA) VALUES ('" & serie & "', " & i_folio & ",CONVERT(datetime,'" & fecha & "', 102))", , ADODB.CommandTypeEnum.adCmdText)
                         Next
                     ElseIf foliod > 0 Then
                         cnn.Execute("DELETE FROM TBL_INGRESOSERIE WHERE SERIE = '" & serie & "' AND FOLIO = " & foliod, , ADODB.CommandTypeEnum.adCmdText)
-                        cnn.Execute("INSERT INTO TBL_INGRESOSERIE (SERIE, FOLIO, FECHA) VALUES ('" & serie & "', " & foliod & ",CONVERT(datetime,'" & ff & "', 102))", , ADODB.CommandTypeEnum.adCmdText)
+                        cnn.Execute("INSERT INTO TBL_INGRESOSERIE (SERIE, FOLIO, FECHA) VALUES ('" & serie & "', " & foliod & ",CONVERT(datetime,'" & fecha & "', 102))", , ADODB.CommandTypeEnum.adCmdText)
                     End If
 
                     rsDetalle2.Filter = String.Format("SucId = '{0}' and NoDet = {1} AND DIA = {2} AND MES = {3} AND ANIO = {4}", sucId, rs.Fields("NoDet").Value, rs.Fields("DIA").Value, rs.Fields("MES").Value, rs.Fields("ANIO").Value)
@@ -127,11 +127,11 @@ Partial Public Class ServicioWebEllevex
                 rs.MoveNext()
             End While
             cnn.CommitTrans()
-            transCommited = False
+            enTrans = False
         Catch ex As Exception
-            If (transCommited) Then
+            If (enTrans) Then
                 cnn.RollbackTrans()
-                transCommited = False
+                enTrans = False
             End If
             cnn.Close()
             Throw ex
@@ -160,24 +160,24 @@ Partial Public Class ServicioWebEllevex
         ' The deletes of the days sent and the rows that replace them are one transaction, so a
         ' failure anywhere leaves those days as they were.
         cnn.BeginTrans()
-        Dim transCommited As Boolean = True
+        Dim enTrans As Boolean = True
         Try
             Dim da As New System.Data.OleDb.OleDbDataAdapter
             Dim dt As New DataTable
             da.Fill(dt, rs.Clone(ADODB.LockTypeEnum.adLockUnspecified))
 
-            Dim oque = From r In dt _
-                       Group By rA = CType(r.Item("FECHA"), DateTime), Mes = CInt(r.Item("MES")), Dia = CInt(r.Item("DIA")), Annio = CInt(r.Item("ANIO")) _
-                            Into xxxx = Group _
-                       Select (New With {rA, Mes, Dia, Annio})
+            Dim dias = From r In dt _
+                       Group By Fecha = CType(r.Item("FECHA"), DateTime), Mes = CInt(r.Item("MES")), Dia = CInt(r.Item("DIA")), Anio = CInt(r.Item("ANIO")) _
+                            Into Group _
+                       Select (New With {Fecha, Mes, Dia, Anio})
 
             Dim oSQL As String = ""
             Dim _where As String = ""
 
-            For Each i In oque
+            For Each i In dias
                 _where = "tbl_IngresoVntDet.SucId = '" & sucId & "'" & _
                     " AND tbl_IngresoVntDet.Fecha = " & _
-                    "CONVERT(datetime, '" & Format(New Date(i.Annio, i.Mes, i.Dia), "yyyy-MM-dd") & "',102)" & _
+                    "CONVERT(datetime, '" & Format(New Date(i.Anio, i.Mes, i.Dia), "yyyy-MM-dd") & "',102)" & _
                     " AND (ISNULL(tbl_IngresoVntDet.DAplicContab,0) = 0)" & _
                     " AND (ISNULL(tbl_IngresoVntDet.DOCCOBRANZA,0) = 1)" & _
                     " AND tbl_IngresoVntDet.ACT = '1' "
@@ -245,11 +245,11 @@ Partial Public Class ServicioWebEllevex
                 rs.MoveNext()
             End While
             cnn.CommitTrans()
-            transCommited = False
+            enTrans = False
         Catch ex As Exception
-            If (transCommited) Then
+            If (enTrans) Then
                 cnn.RollbackTrans()
-                transCommited = False
+                enTrans = False
             End If
             cnn.Close()
             Throw ex
