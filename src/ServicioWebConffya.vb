@@ -130,54 +130,50 @@ Partial Public Class ServicioWebConffya
     End Function
     Friend Sub Validar_Entrada_Sucursal()
         If sucursal Is Nothing Then
-            Dim exSoap = New SoapException("No existe información de la sucursal", SoapException.ClientFaultCode)
-            Throw exSoap
+            Throw New SoapException("No existe información de la sucursal", SoapException.ClientFaultCode)
         End If
         If sucursal.Id_Sucursal = 0 Or sucursal.Clave.Length = 0 Then
-            Dim exSoap = New SoapException("Información de la sucursal vacia", SoapException.ClientFaultCode)
-            Throw exSoap
+            Throw New SoapException("Información de la sucursal vacia", SoapException.ClientFaultCode)
         End If
         If sucursal.Anio = 0 Or sucursal.Empresa = 0 Then
-            Dim exSoap = New SoapException("Información de la empresa vacia", SoapException.ClientFaultCode)
-            Throw exSoap
+            Throw New SoapException("Información de la empresa vacia", SoapException.ClientFaultCode)
         End If
 
         If VerificarSucursal(sucursal) = False Then
 
-            Dim exSoap = New SoapException("Verifique los datos de comunicación de la sucursal", SoapException.ClientFaultCode)
-            Throw exSoap
+            Throw New SoapException("Verifique los datos de comunicación de la sucursal", SoapException.ClientFaultCode)
         End If
 
         sucId = Right(Format(sucursal.Empresa, "000"), 3) & "." & Format(sucursal.Id_Sucursal, "000") & ".000.000"
     End Sub
 
     Private Function VerificarSucursal(ByRef sucursal As Informacion_Sucursal) As Boolean
-        Dim error_Renamed As String = ""
+        Dim paso As String = ""
         Try
-            error_Renamed = "Linea 1"
+            paso = "Linea 1"
             Dim cn As New ADODB.Connection
             With cn
                 If .State Then .Close()
 
-                error_Renamed = "Linea 2"
+                paso = "Linea 2"
                 .CursorLocation = ADODB.CursorLocationEnum.adUseClient
 
-                Dim err As String = "BDAcceso.mdb"
-                error_Renamed = "Linea 3" & My.Settings.UbicacionBaseSucursales & err
-                .Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & My.Settings.UbicacionBaseSucursales & err & ";Persist Security Info=False")
+                Dim archivoBD As String = "BDAcceso.mdb"
+                paso = "Linea 3" & My.Settings.UbicacionBaseSucursales & archivoBD
+                .Open("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & My.Settings.UbicacionBaseSucursales & archivoBD & ";Persist Security Info=False")
             End With
 
-            error_Renamed = "Linea 4"
+            paso = "Linea 4"
             Dim Consulta As String = "SELECT TOP 1 Empresa FROM tblSucursal WHERE Empresa =" & sucursal.Empresa & " AND Sucursal = " & sucursal.Id_Sucursal & " AND Clave = '" & Replace(sucursal.Clave, "'", "''") & "'"
 
             Dim rs As New ADODB.Recordset
-            error_Renamed = "Linea 5"
+            paso = "Linea 5"
             rs.Open(Consulta, cn, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly, ADODB.CommandTypeEnum.adCmdText)
             VerificarSucursal = Not rs.EOF
             rs.Close()
             cn.Close()
         Catch ex As Exception
-            Throw New Exception("No se puede verificar la sucursal " & error_Renamed & " ERROR: " & ex.Message)
+            Throw New Exception("No se puede verificar la sucursal " & paso & " ERROR: " & ex.Message)
         End Try
 
 
@@ -227,7 +223,7 @@ Partial Public Class ServicioWebConffya
             Return 0
         End If
 
-        Dim archivo As String = ArchivoSerializable.DeserializarArchivoEn(datos, sucursal.Empresa, sucursal.Anio, NombreArchivo, CarpetaDestino)
+        ArchivoSerializable.DeserializarArchivoEn(datos, sucursal.Empresa, sucursal.Anio, NombreArchivo, CarpetaDestino)
         Return 1
 
     End Function
@@ -253,13 +249,13 @@ Partial Public Class ServicioWebConffya
         Try
 
             Dim Consulta As String
-            Dim rcE As ADODB.Recordset = New Recordset, rsE As Boolean
+            Dim rcE As ADODB.Recordset = New Recordset, esNuevo As Boolean
 
             Do While rs.EOF = False
                 Consulta = "SELECT * FROM TBL_ARCHIVOSCFD WHERE SUCID = '" & sucId & "' AND NOMBRE ='" & Replace(Convert.ToString(rs.Fields("NOMBRE").Value), "'", "''") & "' "
                 rcE.Open(Consulta, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdUnspecified)
-                rsE = rcE.EOF
-                CopiarRecordsetEsp(rs, rcE, rsE)
+                esNuevo = rcE.EOF
+                CopiarRecordsetEsp(rs, rcE, esNuevo)
                 rcE.Update()
                 rcE.Close()
                 rs.MoveNext()
