@@ -217,13 +217,13 @@ Partial Public Class ServicioWebConffya
         If datos Is Nothing Then Exit Function
 
         Dim rc As ADODB.Recordset
-        Dim rcDestino As ADODB.Recordset
+        Dim rcArchivos As ADODB.Recordset
 
 
         rc = RsSerializable.DeserializarRs(datos)
         If rc Is Nothing Then Exit Function
 
-        rcDestino = rc.Clone(LockTypeEnum.adLockUnspecified)
+        rcArchivos = rc.Clone(LockTypeEnum.adLockUnspecified)
 
         Dim cnEmpresa As New ADODB.Connection
         cnEmpresa = Abrir_Conexion_Empresa()
@@ -244,16 +244,16 @@ Partial Public Class ServicioWebConffya
 
                     cnEmpresa.Execute("DELETE FROM tbl_CompGastosArch WHERE SucId = '" & sucId & "' and NumDoc = '" & Replace(rc.Fields("NumDoc").Value & "", "'", "''") & "'", , CommandTypeEnum.adCmdText)
 
-                    rcDestino.Filter = "SucId = '" & sucId & "' and NumDoc = '" & Replace(rc.Fields("NumDoc").Value & "", "'", "''") & "'"
+                    rcArchivos.Filter = "SucId = '" & sucId & "' and NumDoc = '" & Replace(rc.Fields("NumDoc").Value & "", "'", "''") & "'"
                     Dim rcDest As New ADODB.Recordset
                     rcDest.Open("SELECT * FROM tbl_CompGastosArch WHERE SucId = '" & sucId & "' and NumDoc = '" & Replace(rc.Fields("NumDoc").Value & "", "'", "''") & "'", cnEmpresa, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
 
-                    Do While Not rcDestino.EOF
+                    Do While Not rcArchivos.EOF
                         rcDest.AddNew()
-                        CopiarRecordset(rcDestino, rcDest)
+                        CopiarRecordset(rcArchivos, rcDest)
                         rcDest.Update()
-                        rcDestino.MoveNext()
+                        rcArchivos.MoveNext()
                     Loop
 
                     rcDest.Close()
@@ -295,13 +295,13 @@ Partial Public Class ServicioWebConffya
         If datos Is Nothing Then Exit Function
 
         Dim rc As ADODB.Recordset
-        Dim rcDestino As ADODB.Recordset
+        Dim rcArchivos As ADODB.Recordset
 
 
         rc = RsSerializable.DeserializarRs(datos)
         If rc Is Nothing Then Exit Function
 
-        rcDestino = rc.Clone(LockTypeEnum.adLockUnspecified)
+        rcArchivos = rc.Clone(LockTypeEnum.adLockUnspecified)
 
         Dim cnEmpresa As New ADODB.Connection
         cnEmpresa = Abrir_Conexion_Empresa()
@@ -322,16 +322,16 @@ Partial Public Class ServicioWebConffya
 
                     cnEmpresa.Execute("DELETE FROM tbl_DocTerDetArch WHERE SucId = '" & sucId & "' and NumDoc = " & rc.Fields("NumDoc").Value, , CommandTypeEnum.adCmdText)
 
-                    rcDestino.Filter = "SucId = '" & sucId & "' and NumDoc = " & rc.Fields("NumDoc").Value
+                    rcArchivos.Filter = "SucId = '" & sucId & "' and NumDoc = " & rc.Fields("NumDoc").Value
                     Dim rcDest As New ADODB.Recordset
                     rcDest.Open("SELECT * FROM tbl_DocTerDetArch WHERE SucId = '" & sucId & "' and NumDoc = " & rc.Fields("NumDoc").Value, cnEmpresa, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
 
-                    Do While Not rcDestino.EOF
+                    Do While Not rcArchivos.EOF
                         rcDest.AddNew()
-                        CopiarRecordset(rcDestino, rcDest)
+                        CopiarRecordset(rcArchivos, rcDest)
                         rcDest.Update()
-                        rcDestino.MoveNext()
+                        rcArchivos.MoveNext()
                     Loop
 
                     rcDest.Close()

@@ -16,7 +16,7 @@ Partial Public Class ServicioWebEllevex
     Public Function Enviar_ChequesTransferencias_Archivos(ByVal datos As Byte()) As Long
 
         Dim rs As ADODB.Recordset
-        Dim rs2 As ADODB.Recordset
+        Dim rsArchivos As ADODB.Recordset
         Dim ChqBanId As String
         Dim ChqBanNoCue As String
         Dim NoCheque As String
@@ -34,7 +34,7 @@ Partial Public Class ServicioWebEllevex
             Exit Function
         End If
 
-        rs2 = rs.Clone(ADODB.LockTypeEnum.adLockUnspecified)
+        rsArchivos = rs.Clone(ADODB.LockTypeEnum.adLockUnspecified)
         Cn = Abrir_Conexion_Empresa()
 
         ChqBanId = ""
@@ -54,25 +54,25 @@ Partial Public Class ServicioWebEllevex
 
                 Cn.BeginTrans()
                 Dim _rollback As Boolean = True
-                Dim rs3 As ADODB.Recordset
+                Dim rsDestino As ADODB.Recordset
 
                 Try
                     ' borrar el registro en tbl_chequearch
                     Cn.Execute("DELETE FROM TBL_CHEQUEARCH WHERE SucId = '" & SqlTexto(sucId) & "' and CHQBANID = '" & SqlTexto(ChqBanId) & "' and CHQBANNOCUE = '" & SqlTexto(ChqBanNoCue) & "' and NOCHEQUE = '" & SqlTexto(NoCheque) & "'", , CommandTypeEnum.adCmdText)
 
                     ' los registros del cheque que se está anotando....
-                    rs2.Filter = "SucId = '" & sucId & "' and CHQBANID = '" & ChqBanId & "' and CHQBANNOCUE = '" & ChqBanNoCue & "' and NOCHEQUE = '" & NoCheque & "'"
+                    rsArchivos.Filter = "SucId = '" & sucId & "' and CHQBANID = '" & ChqBanId & "' and CHQBANNOCUE = '" & ChqBanNoCue & "' and NOCHEQUE = '" & NoCheque & "'"
 
                     ' grabar los datos del rs en tbl_chequearch....
-                    rs3 = New ADODB.Recordset
-                    rs3.Open("SELECT * FROM TBL_CHEQUEARCH WHERE SucId = '" & SqlTexto(sucId) & "' and CHQBANID = '" & SqlTexto(ChqBanId) & "' and CHQBANNOCUE = '" & SqlTexto(ChqBanNoCue) & "' and NOCHEQUE = '" & SqlTexto(NoCheque) & "'", Cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
-                    While Not rs2.EOF()
-                        rs3.AddNew()
-                        CopiarRecordset(rs2, rs3)
-                        rs3.Update()
-                        rs2.MoveNext()
+                    rsDestino = New ADODB.Recordset
+                    rsDestino.Open("SELECT * FROM TBL_CHEQUEARCH WHERE SucId = '" & SqlTexto(sucId) & "' and CHQBANID = '" & SqlTexto(ChqBanId) & "' and CHQBANNOCUE = '" & SqlTexto(ChqBanNoCue) & "' and NOCHEQUE = '" & SqlTexto(NoCheque) & "'", Cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
+                    While Not rsArchivos.EOF()
+                        rsDestino.AddNew()
+                        CopiarRecordset(rsArchivos, rsDestino)
+                        rsDestino.Update()
+                        rsArchivos.MoveNext()
                     End While
-                    rs3.Close()
+                    rsDestino.Close()
                     Cn.CommitTrans()
                     _rollback = False
                 Catch ex As Exception
@@ -504,7 +504,7 @@ Partial Public Class ServicioWebEllevex
 
     ' Duplica las comillas simples de un valor para usarlo dentro de una literal SQL
     Private Shared Function SqlTexto(ByVal valor As Object) As String
-        Return Replace(CStr(valor & ""), "'", "''")
+        Return Replace(valor & "", "'", "''")
     End Function
 
 End Class

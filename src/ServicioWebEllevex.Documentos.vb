@@ -24,7 +24,7 @@ Partial Public Class ServicioWebEllevex
     ''' </summary>
     Private Function Texto_Sql(ByVal valor As Object) As String
 
-        Return Replace(CStr(valor & ""), "'", "''")
+        Return Replace(valor & "", "'", "''")
 
     End Function
 

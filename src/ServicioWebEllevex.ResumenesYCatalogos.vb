@@ -39,12 +39,12 @@ Partial Public Class ServicioWebEllevex
             Dim rsVentas As New Recordset
             rsVentas.Open(Comando_Sucursal(cn, "SELECT TOP 1 * FROM tbl_IngresoVntDet " & sqlsel & " AND (DAplicContab = 1 or DAplicContab = -1)"), , CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
             ' EOF here means no detail row for the day is marked applied (DAplicContab 1 or -1),
-            ' so bAplico True is what allows the day to be rewritten; a day already posted is
+            ' so bSinAplicar True is what allows the day to be rewritten; a day already posted is
             ' skipped untouched.
-            Dim bAplico As Boolean = rsVentas.EOF
+            Dim bSinAplicar As Boolean = rsVentas.EOF
             rsVentas.Close()
 
-            If bAplico Then
+            If bSinAplicar Then
 
                 Dim bTrans As Boolean
                 ' Each day gets its own transaction, so if a later day fails, the days already
@@ -144,10 +144,10 @@ Partial Public Class ServicioWebEllevex
             ' Expenses are gated on the sales detail table, not on tbl_Gasto, so a day counts as
             ' posted for expenses once its sales detail is applied.
             rsVentas.Open(Comando_Sucursal(cn, "SELECT TOP 1 * FROM tbl_IngresoVntDet " & sqlsel & " AND (DAplicContab = 1 or DAplicContab = -1)"), , CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
-            Dim bAplico As Boolean = rsVentas.EOF
+            Dim bSinAplicar As Boolean = rsVentas.EOF
             rsVentas.Close()
 
-            If bAplico Then
+            If bSinAplicar Then
 
                 Dim bTrans As Boolean
                 cn.BeginTrans()
@@ -235,10 +235,10 @@ Partial Public Class ServicioWebEllevex
             ' Withdrawals use the same sales-detail gate, so all three uploads skip exactly the
             ' same days.
             rsVentas.Open(Comando_Sucursal(cn, "SELECT TOP 1 * FROM tbl_IngresoVntDet " & sqlsel & " AND (DAplicContab = 1 or DAplicContab = -1)"), , CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CommandTypeEnum.adCmdUnspecified)
-            Dim bAplico As Boolean = rsVentas.EOF
+            Dim bSinAplicar As Boolean = rsVentas.EOF
             rsVentas.Close()
 
-            If bAplico Then
+            If bSinAplicar Then
 
                 Dim bTrans As Boolean
                 cn.BeginTrans()
