@@ -560,11 +560,11 @@ Partial Public Class ServicioWebEllevex
 
         If datos Is Nothing Then Exit Function
 
-        Dim rsCGG As Recordset = RsSerializable.DeserializarRs(datos)
+        Dim rsCheques As Recordset = RsSerializable.DeserializarRs(datos)
 
-        If rsCGG Is Nothing Then Exit Function
+        If rsCheques Is Nothing Then Exit Function
 
-        Dim rsCGD As Recordset = RsSerializable.DeserializarRs(datosDetalle)
+        Dim rsChequesDet As Recordset = RsSerializable.DeserializarRs(datosDetalle)
 
         Dim conEmpresa As New Connection
 
@@ -573,7 +573,7 @@ Partial Public Class ServicioWebEllevex
         Dim rs As New Recordset
         Dim rsDet As Recordset
 
-        While Not rsCGG.EOF
+        While Not rsCheques.EOF
 
             conEmpresa.BeginTrans()
 
@@ -585,46 +585,46 @@ Partial Public Class ServicioWebEllevex
                 ' and NoCheque. The delete, select, filter and both detail statements must all use
                 ' these same five fields.
                 conEmpresa.Execute("DELETE FROM tbl_Cheque " &
-                                   "WHERE (DAplicContab is NULL or DAplicContab = 0) and SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCGG.Fields("TipoEgreso").Value) & "'" &
-                                   " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", , CommandTypeEnum.adCmdText)
+                                   "WHERE (DAplicContab is NULL or DAplicContab = 0) and SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCheques.Fields("TipoEgreso").Value) & "'" &
+                                   " AND ChqBanId = '" & Texto_Sql(rsCheques.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCheques.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCheques.Fields("NoCheque").Value) & "'", , CommandTypeEnum.adCmdText)
 
                 rs.Open("SELECT * FROM tbl_Cheque " &
-                        "WHERE SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCGG.Fields("TipoEgreso").Value) & "'" &
-                        " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic)
+                        "WHERE SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCheques.Fields("TipoEgreso").Value) & "'" &
+                        " AND ChqBanId = '" & Texto_Sql(rsCheques.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCheques.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCheques.Fields("NoCheque").Value) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic)
 
                 ' A posted cheque or transfer survives the delete and is left as it is.
                 If rs.EOF Then
 
                     rs.AddNew()
 
-                    CopiarRecordset(rsCGG, rs)
+                    CopiarRecordset(rsCheques, rs)
 
                     rs.Update()
 
                     ' The filter restricts the detail rows to this cheque and moves to its first
                     ' matching row.
-                    rsCGD.Filter = "SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCGG.Fields("TipoEgreso").Value) & "'" &
-                                   " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'"
+                    rsChequesDet.Filter = "SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCheques.Fields("TipoEgreso").Value) & "'" &
+                                   " AND ChqBanId = '" & Texto_Sql(rsCheques.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCheques.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCheques.Fields("NoCheque").Value) & "'"
 
                     conEmpresa.Execute("DELETE FROM tbl_ChequeDet " &
-                                       "WHERE SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCGG.Fields("TipoEgreso").Value) & "'" &
-                                       " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", , CommandTypeEnum.adCmdText)
+                                       "WHERE SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCheques.Fields("TipoEgreso").Value) & "'" &
+                                       " AND ChqBanId = '" & Texto_Sql(rsCheques.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCheques.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCheques.Fields("NoCheque").Value) & "'", , CommandTypeEnum.adCmdText)
 
                     rsDet = New Recordset
 
                     rsDet.Open("SELECT * FROM tbl_ChequeDet " &
-                               "WHERE SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCGG.Fields("TipoEgreso").Value) & "'" &
-                               " AND ChqBanId = '" & Texto_Sql(rsCGG.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCGG.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCGG.Fields("NoCheque").Value) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
+                               "WHERE SucId = '" & Texto_Sql(sucId) & "' AND TipoEgreso = '" & Texto_Sql(rsCheques.Fields("TipoEgreso").Value) & "'" &
+                               " AND ChqBanId = '" & Texto_Sql(rsCheques.Fields("ChqBanId").Value) & "' AND ChqBanNoCue = '" & Texto_Sql(rsCheques.Fields("ChqBanNoCue").Value) & "' AND NoCheque = '" & Texto_Sql(rsCheques.Fields("NoCheque").Value) & "'", conEmpresa, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockOptimistic, CommandTypeEnum.adCmdText)
 
-                    While Not rsCGD.EOF
+                    While Not rsChequesDet.EOF
 
                         rsDet.AddNew()
 
-                        CopiarRecordset(rsCGD, rsDet)
+                        CopiarRecordset(rsChequesDet, rsDet)
 
                         rsDet.Update()
 
-                        rsCGD.MoveNext()
+                        rsChequesDet.MoveNext()
 
                     End While
 
@@ -654,11 +654,11 @@ Partial Public Class ServicioWebEllevex
 
             End Try
 
-            rsCGG.MoveNext()
+            rsCheques.MoveNext()
 
         End While
 
-        rsCGG.Close()
+        rsCheques.Close()
 
         conEmpresa.Close()
 
